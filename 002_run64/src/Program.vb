@@ -1,7 +1,6 @@
 Imports System.Net
 Imports System.IO
 Imports System.Math
-Imports System.String
 Imports System.Threading
 Imports System.Threading.Thread
 Imports System.Security

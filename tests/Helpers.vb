@@ -1,0 +1,52 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Runs a built program as a user does: copied into a fresh folder, started with mono and MONO_IOMAP=all on the display of DISPLAY.</summary>
+Public Class ProgramRun
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "run-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly sExe As String
+
+    Public Sub New(ByVal sProject As String, ByVal sExeName As String)
+        Dim sTests As String = Path.GetDirectoryName(New Uri(GetType(ProgramRun).Assembly.CodeBase).LocalPath)
+        Dim sBuild As String = Path.GetFullPath(Path.Combine(sTests, "..", "..", "..", "..", sProject, "src", "bin", New DirectoryInfo(sTests).Parent.Name, "net48"))
+        Directory.CreateDirectory(Folder)
+        For Each sFile As String In Directory.GetFiles(sBuild).Where(Function(s) {".exe", ".dll", ".config"}.Contains(Path.GetExtension(s)))
+            File.Copy(sFile, Path.Combine(Folder, Path.GetFileName(sFile)))
+        Next
+        sExe = Path.Combine(Folder, sExeName)
+    End Sub
+
+    ''' <summary>Starts the job; each window titled sBoxTitle that shows up is answered with Return. Returns the exit code, or -1 when it didn't end in time (it is killed then).</summary>
+    Public Function Run(ByVal sArgs As String, Optional ByVal sBoxTitle As String = Nothing, Optional ByVal iSeconds As Integer = 60) As Integer
+        Dim psi As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs) With {.UseShellExecute = False, .WorkingDirectory = Folder}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p As Process = Process.Start(psi)
+            Dim tEnd As Date = Now.AddSeconds(iSeconds)
+            Do Until p.WaitForExit(500)
+                If sBoxTitle IsNot Nothing Then
+                    For Each sId As String In Xdotool("search --name """ & sBoxTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                        Xdotool("key --window " & sId & " Return")
+                    Next
+                End If
+                If Now > tEnd Then
+                    p.Kill()
+                    Return -1
+                End If
+            Loop
+            Return p.ExitCode
+        End Using
+    End Function
+
+    Public Function ReadFile(ByVal sName As String) As String
+        Dim sFile As String = Path.Combine(Folder, sName)
+        Return If(File.Exists(sFile), File.ReadAllText(sFile), "")
+    End Function
+
+    Private Shared Function Xdotool(ByVal sArgs As String) As String
+        Dim psi As New ProcessStartInfo("xdotool", sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p As Process = Process.Start(psi)
+            Dim s As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return s
+        End Using
+    End Function
+End Class
