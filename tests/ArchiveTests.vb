@@ -1,0 +1,48 @@
+Public Class ArchiveTests
+    Private Shared ReadOnly Databases As String() = {"Allgemein", "Adressen", "Artikel", "Lager", "Auftrag"}
+
+    ' A program folder whose INI names sData for the five databases, each filled with its own bytes.
+    Private Shared Function Setup(ByVal sData As String) As ProgramRun
+        Dim run As New ProgramRun("001_run51", "run51.exe")
+        Directory.CreateDirectory(sData)
+        Dim sIni As String = "[Speicherort]" & vbCrLf
+        For Each sDb As String In Databases
+            File.WriteAllText(Path.Combine(sData, sDb & ".accdb"), sDb & " " & Guid.NewGuid().ToString())
+            sIni &= sDb & ".accdb=" & sData & "/" & vbCrLf
+        Next
+        File.WriteAllText(Path.Combine(run.Folder, "faktura.ini"), sIni)
+        File.WriteAllText(Path.Combine(run.Folder, "Faktura.accdr"), "accdr")
+        Return run
+    End Function
+
+    <Fact>
+    Public Sub Backup_then_restore_with_password_gives_the_same_bytes()
+        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim run As ProgramRun = Setup(sData)
+        Dim sArchive As String = Path.Combine(run.Folder, "sich", "daten.zip")
+        Directory.CreateDirectory(Path.GetDirectoryName(sArchive))
+        Assert.Equal(0, run.Run("BACKUP x " & sArchive & " geheim 0"))
+
+        Dim sRestore As String = Path.Combine(run.Folder, "zurueck")
+        Directory.CreateDirectory(sRestore)
+        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " geheim 1"))
+        For Each sDb As String In Databases
+            Assert.Equal(File.ReadAllText(Path.Combine(sData, sDb & ".accdb")), File.ReadAllText(Path.Combine(sRestore, sDb & ".accdb")))
+        Next
+        Assert.Equal("accdr", File.ReadAllText(Path.Combine(sRestore, "Faktura.accdr")))
+    End Sub
+
+    <Fact>
+    Public Sub Restore_with_the_wrong_password_fails_and_is_logged()
+        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim run As ProgramRun = Setup(sData)
+        Dim sArchive As String = Path.Combine(run.Folder, "daten.zip")
+        Assert.Equal(0, run.Run("BACKUP x " & sArchive & " geheim 0"))
+
+        Dim sRestore As String = Path.Combine(run.Folder, "zurueck")
+        Directory.CreateDirectory(sRestore)
+        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " falsch 1", "FAKTURA Hilfsprogramm"))
+        Assert.Contains("Restorezip Fehler", run.ReadFile("run.log"))
+        Assert.False(File.Exists(Path.Combine(sRestore, "Allgemein.accdb")))
+    End Sub
+End Class
