@@ -1842,7 +1842,7 @@ LError:
         Dim ArrFiles() As String = Directory.GetFiles(sSrcPath)                                                                    'Alle Dateien des Quellordners sammeln'
         Dim sFile As String
         For i As Integer = 0 To ArrFiles.Length - 1                                                                             'Alle Dateien durchlaufen'
-            sFile = ArrFiles(i).Substring(ArrFiles(i).LastIndexOf("\") + 1)
+            sFile = Path.GetFileName(ArrFiles(i))
 
             If bOverWrite Or Not File.Exists(sDestPath & "\" & sFile) Then
                 File.Copy(ArrFiles(i), sDestPath & "\" & sFile, True)                                                           ' Kopieren, Dateinamen mit angeben'
@@ -1856,7 +1856,7 @@ LError:
 
             For i As Integer = 0 To ArrDirectorys.Length - 1                                                                   ' Dann die Ordner durchlaufen
                 If ArrDirectorys(i) <> sDestPath Then
-                    sDir = ArrDirectorys(i).Substring(ArrDirectorys(i).LastIndexOf("\") + 1)
+                    sDir = Path.GetFileName(ArrDirectorys(i))
                     CopyOrdner(ArrDirectorys(i), sDestPath & "\" & sDir, bSubFolder, bOverWrite)                                ' Rekursionsaufruf'
                 End If
             Next
