@@ -68,4 +68,14 @@ Public Class MailTests
         Assert.Equal(0, run.Run("SUPPORT", "FAKTURA Dienstprogramm"))
         Assert.Equal("", Received(before))
     End Sub
+
+    <Fact>
+    Public Sub Run64_mails_its_log_lines_with_run64_log()
+        Dim run As New ProgramRun("002_run64", "run64.exe")
+        Dim before As String() = Stored()
+        run.Run("FOO", "run64")
+        Dim sMail As String = Received(before)
+        Assert.Contains("Startproblem FAKTURA 51", sMail)
+        Assert.Contains("run64.log", sMail)
+    End Sub
 End Class
