@@ -4,6 +4,8 @@
 Public Class ProgramRun
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "run-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly sExe As String
+    ''' <summary>The message boxes the last Run answered.</summary>
+    Public ReadOnly Answered As New HashSet(Of String)
 
     Public Sub New(ByVal sProject As String, ByVal sExeName As String)
         Dim sTests As String = Path.GetDirectoryName(New Uri(GetType(ProgramRun).Assembly.CodeBase).LocalPath)
@@ -25,6 +27,7 @@ Public Class ProgramRun
                 If sBoxTitle IsNot Nothing Then
                     For Each sId As String In Xdotool("search --name """ & sBoxTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
                         Xdotool("key --window " & sId & " Return")
+                        Answered.Add(sId)
                     Next
                 End If
                 If Now > tEnd Then
