@@ -17,8 +17,8 @@ Public Class ProgramRun
         sExe = Path.Combine(Folder, sExeName)
     End Sub
 
-    ''' <summary>Starts the job; each window titled sBoxTitle that shows up is answered with Return. Returns the exit code, or -1 when it didn't end in time (it is killed then).</summary>
-    Public Function Run(ByVal sArgs As String, Optional ByVal sBoxTitle As String = Nothing, Optional ByVal iSeconds As Integer = 60) As Integer
+    ''' <summary>Starts the job; each window titled sBoxTitle that shows up is answered with sKeys (Return: the default button; Tab Return: the second). Returns the exit code, or -1 when it didn't end in time (it is killed then).</summary>
+    Public Function Run(ByVal sArgs As String, Optional ByVal sBoxTitle As String = Nothing, Optional ByVal iSeconds As Integer = 60, Optional ByVal sKeys As String = "Return") As Integer
         Dim psi As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs) With {.UseShellExecute = False, .WorkingDirectory = Folder}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Using p As Process = Process.Start(psi)
@@ -26,7 +26,7 @@ Public Class ProgramRun
             Do Until p.WaitForExit(500)
                 If sBoxTitle IsNot Nothing Then
                     For Each sId As String In Xdotool("search --name """ & sBoxTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                        Xdotool("key --window " & sId & " Return")
+                        Xdotool("key --window " & sId & " " & sKeys)
                         Answered.Add(sId)
                     Next
                 End If

@@ -78,4 +78,25 @@ Public Class MailTests
         Assert.Contains("Startproblem FAKTURA 51", sMail)
         Assert.Contains("run64.log", sMail)
     End Sub
+
+    <Fact>
+    Public Sub INSTALL_mails_BESTELL_TXT_with_the_serial_in_the_subject()
+        Dim run As New ProgramRun("001_run51", "run51.exe")
+        File.WriteAllText(Path.Combine(run.Folder, "BESTELL.TXT"), "[Bestellung]" & vbCrLf & "Seriennummer=4711" & vbCrLf)
+        Dim before As String() = Stored()
+        Assert.Equal(0, run.Run("INSTALL", "FAKTURA 51 Bestellung", 60, "Tab Return"))
+        Dim sMail As String = Received(before)
+        Assert.Contains("Betreff Bestellcode SN4711", sMail)
+        Assert.Contains("BESTELL.TXT", sMail)
+        Assert.Equal("", run.ReadFile("run.log"))
+    End Sub
+
+    <Fact>
+    Public Sub INSTALL_without_BESTELL_TXT_sends_nothing()
+        Dim run As New ProgramRun("001_run51", "run51.exe")
+        Dim before As String() = Stored()
+        Assert.Equal(0, run.Run("INSTALL", "run51"))
+        Assert.Single(run.Answered)
+        Assert.Equal("", Received(before))
+    End Sub
 End Class
