@@ -45,4 +45,18 @@ Public Class ArchiveTests
         Assert.Contains("Restorezip Fehler", run.ReadFile("run.log"))
         Assert.False(File.Exists(Path.Combine(sRestore, "Allgemein.accdb")))
     End Sub
+
+    <Fact>
+    Public Sub MitnehmenSpeichern_packs_copies_and_replaces_the_marker()
+        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim run As ProgramRun = Setup(sData)
+        Dim sTemp As String = Path.Combine(run.Folder, "mitnahme")
+        Directory.CreateDirectory(sTemp)
+        File.WriteAllText(Path.Combine(sTemp, "Prüfversion_alt.TXT"), "alt")
+        Assert.Equal(0, run.Run("MitnehmenSpeichern " & sTemp & " " & Path.Combine(run.Folder, "m.zip") & " geheim Prüfversion"))
+        Assert.Equal({"Prüfversion_frei.TXT", "faktura51.zip"}, Directory.GetFiles(sTemp).Select(Function(s) Path.GetFileName(s)).OrderBy(Function(s) s, StringComparer.Ordinal))
+        Using zip As New IO.Compression.ZipArchive(File.OpenRead(Path.Combine(sTemp, "faktura51.zip")))
+            Assert.Equal(Databases.Select(Function(s) s & ".accdb"), zip.Entries.Select(Function(e) e.FullName))
+        End Using
+    End Sub
 End Class

@@ -521,7 +521,7 @@ Fehler:    ' Fehlerbehandlung
         ' is written, or the new marker would be deleted along with the others.
         For Each Datei In My.Computer.FileSystem.GetFiles(
        stempfile, FileIO.SearchOption.SearchTopLevelOnly, wmain & "*.TXT")
-            My.Computer.FileSystem.DeleteFile(
+            FileIO.FileSystem.DeleteFile(
             Datei, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
         Next
 
@@ -896,7 +896,7 @@ Fehler:    ' Fehlerbehandlung
         ' wmain*.TXT also matches the _frei marker, so writing it first would lose it.
         For Each Datei In My.Computer.FileSystem.GetFiles(
        stempfile, FileIO.SearchOption.SearchTopLevelOnly, wmain & "*.TXT")
-            My.Computer.FileSystem.DeleteFile(
+            FileIO.FileSystem.DeleteFile(
             Datei, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.DeletePermanently)
         Next
 
