@@ -59,4 +59,22 @@ Public Class ArchiveTests
             Assert.Equal(Databases.Select(Function(s) s & ".accdb"), zip.Entries.Select(Function(e) e.FullName))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RUECKSICH_puts_each_database_into_the_folder_of_its_ini_entry()
+        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim run As ProgramRun = Setup(sData)
+        Dim sArchive As String = Path.Combine(run.Folder, "m.zip")
+        Assert.Equal(0, run.Run("MitnehmenSpeichern " & run.Folder & " " & sArchive & " geheim Prüfversion"))
+        Dim sIni As String = "[Speicherort]" & vbCrLf
+        For Each sDb As String In Databases
+            Directory.CreateDirectory(Path.Combine(run.Folder, "neu", sDb))
+            sIni &= sDb & ".accdb=" & Path.Combine(run.Folder, "neu", sDb) & "/" & vbCrLf
+        Next
+        File.WriteAllText(Path.Combine(run.Folder, "3faktura.ini"), sIni)
+        Assert.Equal(0, run.Run("RUECKSICH x " & sArchive & " geheim 3"))
+        For Each sDb As String In Databases
+            Assert.Equal(File.ReadAllText(Path.Combine(sData, sDb & ".accdb")), File.ReadAllText(Path.Combine(run.Folder, "neu", sDb, sDb & ".accdb")))
+        Next
+    End Sub
 End Class
