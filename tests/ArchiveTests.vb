@@ -1,9 +1,10 @@
 Public Class ArchiveTests
     Private Shared ReadOnly Databases As String() = {"Allgemein", "Adressen", "Artikel", "Lager", "Auftrag"}
 
-    ' A program folder whose INI names sData for the five databases, each filled with its own bytes.
-    Private Shared Function Setup(ByVal sData As String) As ProgramRun
+    ' A program folder whose INI names a new folder sData for the five databases, each filled with its own bytes.
+    Private Shared Function Setup(ByRef sData As String) As ProgramRun
         Dim run As New ProgramRun("001_run51", "run51.exe")
+        sData = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sData)
         Dim sIni As String = "[Speicherort]" & vbCrLf
         For Each sDb As String In Databases
@@ -17,7 +18,7 @@ Public Class ArchiveTests
 
     <Fact>
     Public Sub Backup_then_restore_with_password_gives_the_same_bytes()
-        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim sData As String = Nothing
         Dim run As ProgramRun = Setup(sData)
         Dim sArchive As String = Path.Combine(run.Folder, "sich", "daten.zip")
         Directory.CreateDirectory(Path.GetDirectoryName(sArchive))
@@ -34,7 +35,7 @@ Public Class ArchiveTests
 
     <Fact>
     Public Sub Restore_with_the_wrong_password_fails_and_is_logged()
-        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim sData As String = Nothing
         Dim run As ProgramRun = Setup(sData)
         Dim sArchive As String = Path.Combine(run.Folder, "daten.zip")
         Assert.Equal(0, run.Run("BACKUP x " & sArchive & " geheim 0"))
@@ -48,7 +49,7 @@ Public Class ArchiveTests
 
     <Fact>
     Public Sub MitnehmenSpeichern_packs_copies_and_replaces_the_marker()
-        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim sData As String = Nothing
         Dim run As ProgramRun = Setup(sData)
         Dim sTemp As String = Path.Combine(run.Folder, "mitnahme")
         Directory.CreateDirectory(sTemp)
@@ -62,7 +63,7 @@ Public Class ArchiveTests
 
     <Fact>
     Public Sub RUECKSICH_puts_each_database_into_the_folder_of_its_ini_entry()
-        Dim sData As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+        Dim sData As String = Nothing
         Dim run As ProgramRun = Setup(sData)
         Dim sArchive As String = Path.Combine(run.Folder, "m.zip")
         Assert.Equal(0, run.Run("MitnehmenSpeichern " & run.Folder & " " & sArchive & " geheim Prüfversion"))
