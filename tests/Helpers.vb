@@ -21,6 +21,7 @@ Public Class ProgramRun
     Public Function Run(ByVal sArgs As String, Optional ByVal sBoxTitle As String = Nothing, Optional ByVal iSeconds As Integer = 60, Optional ByVal sKeys As String = "Return") As Integer
         Dim psi As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs) With {.UseShellExecute = False, .WorkingDirectory = Folder}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Answered.Clear()
         Using p As Process = Process.Start(psi)
             Dim tEnd As Date = Now.AddSeconds(iSeconds)
             Do Until p.WaitForExit(500)
