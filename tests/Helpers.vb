@@ -6,6 +6,8 @@ Public Class ProgramRun
     Private ReadOnly sExe As String
     ''' <summary>The message boxes the last Run answered.</summary>
     Public ReadOnly Answered As New HashSet(Of String)
+    ''' <summary>The text of each box the last Run answered, as the box copies it on Ctrl+C.</summary>
+    Public ReadOnly Texts As New List(Of String)
 
     Public Sub New(ByVal sProject As String, ByVal sExeName As String)
         Dim sTests As String = Path.GetDirectoryName(New Uri(GetType(ProgramRun).Assembly.CodeBase).LocalPath)
@@ -22,13 +24,18 @@ Public Class ProgramRun
         Dim psi As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs) With {.UseShellExecute = False, .WorkingDirectory = Folder}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Answered.Clear()
+        Texts.Clear()
         Using p As Process = Process.Start(psi)
             Dim tEnd As Date = Now.AddSeconds(iSeconds)
             Do Until p.WaitForExit(500)
                 If sBoxTitle IsNot Nothing Then
-                    For Each sId As String In Xdotool("search --name """ & sBoxTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                        Xdotool("key --window " & sId & " " & sKeys)
-                        Answered.Add(sId)
+                    For Each sId As String In Tool("xdotool", "search --name """ & sBoxTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                        If Answered.Add(sId) Then
+                            Tool("xdotool", "key --window " & sId & " ctrl+c")
+                            Threading.Thread.Sleep(300)
+                            Texts.Add(Tool("xclip", "-o -selection clipboard"))
+                        End If
+                        Tool("xdotool", "key --window " & sId & " " & sKeys)
                     Next
                 End If
                 If Now > tEnd Then
@@ -45,8 +52,8 @@ Public Class ProgramRun
         Return If(File.Exists(sFile), File.ReadAllText(sFile), "")
     End Function
 
-    Private Shared Function Xdotool(ByVal sArgs As String) As String
-        Dim psi As New ProcessStartInfo("xdotool", sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+    Private Shared Function Tool(ByVal sTool As String, ByVal sArgs As String) As String
+        Dim psi As New ProcessStartInfo(sTool, sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Using p As Process = Process.Start(psi)
             Dim s As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
