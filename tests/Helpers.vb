@@ -10,14 +10,19 @@ Public Class ProgramRun
     Public ReadOnly Texts As New List(Of String)
 
     Public Sub New(ByVal sProject As String, ByVal sExeName As String)
-        Dim sTests As String = Path.GetDirectoryName(New Uri(GetType(ProgramRun).Assembly.CodeBase).LocalPath)
-        Dim sBuild As String = Path.GetFullPath(Path.Combine(sTests, "..", "..", "..", "..", sProject, "src", "bin", New DirectoryInfo(sTests).Parent.Name, "net48"))
+        Dim sBuild As String = BuildFolder(Path.Combine(sProject, "src"))
         Directory.CreateDirectory(Folder)
         For Each sFile As String In Directory.GetFiles(sBuild).Where(Function(s) {".exe", ".dll", ".config"}.Contains(Path.GetExtension(s)))
             File.Copy(sFile, Path.Combine(Folder, Path.GetFileName(sFile)))
         Next
         sExe = Path.Combine(Folder, sExeName)
     End Sub
+
+    ''' <summary>The build output of the project in sProjectDir (relative to the repository), in the tests' configuration.</summary>
+    Public Shared Function BuildFolder(ByVal sProjectDir As String) As String
+        Dim sTests As String = Path.GetDirectoryName(New Uri(GetType(ProgramRun).Assembly.CodeBase).LocalPath)
+        Return Path.GetFullPath(Path.Combine(sTests, "..", "..", "..", "..", sProjectDir, "bin", New DirectoryInfo(sTests).Parent.Name, "net48"))
+    End Function
 
     ''' <summary>Starts the job; each window titled sBoxTitle that shows up is answered with sKeys (Return: the default button; Tab Return: the second). Returns the exit code, or -1 when it didn't end in time (it is killed then).</summary>
     Public Function Run(ByVal sArgs As String, Optional ByVal sBoxTitle As String = Nothing, Optional ByVal iSeconds As Integer = 60, Optional ByVal sKeys As String = "Return") As Integer
