@@ -154,7 +154,7 @@ Module Program
             If cInstallierteVersionen = "" Then
                 If MsgBox("Es konnte kein Access 2010 32bit gefunden werden. Soll die AccessRuntime.exe jetzt im Hintergrund geladen werden?" & vbCrLf & "Das kann etwas länger dauern. Sie erhalten einen Hinweis wenn der Download fertig ist.", MsgBoxStyle.YesNo, "FAKTURA 32bit starten") = MsgBoxResult.Yes Then
                     My.Computer.Network.DownloadFile _
-                        ("https://www.vendor.example/runtime/AccessRuntime.exe", cPfad & "\AccessRuntime.exe", "", "", True, 100, True, FileIO.UICancelOption.ThrowException)
+                        ("https://www.vendor.example/runtime/AccessRuntime.exe", cPfad & "\AccessRuntime.exe", "", "", False, 100000, True, FileIO.UICancelOption.ThrowException)
                     MsgBox("Die AccessRuntime.exe wurde geladen. Die Installion wird jetzt gestartet.", MsgBoxStyle.Information, "FAKTURA 32bit starten")
                     cURL = cPfad & "\AccessRuntime.exe"
                     System.Diagnostics.Process.Start(cPfad & "\AccessRuntime.exe")

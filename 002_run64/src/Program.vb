@@ -87,7 +87,7 @@ Public Module Program
             If sPath = "" Then
                 If MsgBox("Es konnte kein Access 2010 64bit gefunden werden. Soll die AccessRuntime_X64.exe jetzt im Hintergrund geladen?" & vbNewLine & "Das kann etwas länger dauern. Sie erhalten einen Hinweis wenn der Download fertig ist.", MsgBoxStyle.YesNo, "FAKTURA 64bit") = MsgBoxResult.Yes Then
                     My.Computer.Network.DownloadFile("http://downloads.vendor.example/runtime/AccessRuntime_X64.exe", cDirectory & "\AccessRuntime_X64.exe",
-                    "", "", True, 100, True, FileIO.UICancelOption.ThrowException)
+                    "", "", False, 100000, True, FileIO.UICancelOption.ThrowException)
                     MsgBox("Die AccessRuntime_X64.exe wurde geladen. Die Installion wird jetzt gestartet.", MsgBoxStyle.Information, "FAKTURA 64bit starten")
                     [cSTR] = cDirectory & "\AccessRuntime_X64.exe"
                     Process.Start(cDirectory & "\AccessRuntime_X64.exe")
