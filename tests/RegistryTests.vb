@@ -76,9 +76,15 @@ Public Class RegistryTests
     End Sub
 
     <Fact>
-    Public Sub START_of_run51_stops_with_its_message_on_wrong_bitness_missing_accdr_and_a_running_Access()
+    Public Sub START_of_run51_stops_with_its_message_on_a_missing_vbe7_wrong_bitness_missing_accdr_and_a_running_Access()
         Dim run As New ProgramRun("001_run51", "run51.exe")
         Dim sOffice As String = Path.Combine(run.Folder, "Office")
+        Using reg As New RegistrySeed()
+            reg.Access("SOFTWARE\Wow6432Node\Microsoft\Office\14.0", Path.Combine(run.Folder, "Office2010"))
+            reg.Seed(Registry.ClassesRoot, TypeLib)
+            Assert.Equal(0, run.Run("START", "^FAKTURA"))
+            Assert.Contains("(vbe7)", Assert.Single(run.Texts))
+        End Using
         Using reg As New RegistrySeed()
             reg.Access("SOFTWARE\Microsoft\Office\16.0", sOffice)
             Assert.Equal(0, run.Run("START", "^FAKTURA"))
