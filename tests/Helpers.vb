@@ -8,6 +8,7 @@ Public Class ProgramRun
     Public ReadOnly Answered As New HashSet(Of String)
     ''' <summary>The text of each box the last Run answered, as the box copies it on Ctrl+C.</summary>
     Public ReadOnly Texts As New List(Of String)
+    Private Shared sLastText As String = ""
 
     Public Sub New(ByVal sProject As String, ByVal sExeName As String)
         Dim sBuild As String = BuildFolder(Path.Combine(sProject, "src"))
@@ -37,8 +38,15 @@ Public Class ProgramRun
                     For Each sId As String In Tool("xdotool", "search --name """ & sBoxTitle & """").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
                         If Answered.Add(sId) Then
                             Tool("xdotool", "key --window " & sId & " ctrl+c")
-                            Threading.Thread.Sleep(300)
-                            Texts.Add(Tool("xclip", "-o -selection clipboard"))
+                            ' The box copies its text when it gets to the key; until then the clipboard holds the last box's.
+                            Dim sText As String = sLastText
+                            For i As Integer = 1 To 10
+                                Threading.Thread.Sleep(200)
+                                sText = Tool("xclip", "-o -selection clipboard")
+                                If sText <> sLastText Then Exit For
+                            Next
+                            sLastText = sText
+                            Texts.Add(sText)
                         End If
                         Tool("xdotool", "key --window " & sId & " " & sKeys)
                     Next
