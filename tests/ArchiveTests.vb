@@ -56,9 +56,7 @@ Public Class ArchiveTests
         File.WriteAllText(Path.Combine(sTemp, "Prüfversion_alt.TXT"), "alt")
         Assert.Equal(0, run.Run("MitnehmenSpeichern " & sTemp & " " & Path.Combine(run.Folder, "m.zip") & " geheim Prüfversion"))
         Assert.Equal({"Prüfversion_frei.TXT", "faktura51.zip"}, Directory.GetFiles(sTemp).Select(Function(s) Path.GetFileName(s)).OrderBy(Function(s) s, StringComparer.Ordinal))
-        Using zip As New IO.Compression.ZipArchive(File.OpenRead(Path.Combine(sTemp, "faktura51.zip")))
-            Assert.Equal(Databases.Select(Function(s) s & ".accdb"), zip.Entries.Select(Function(e) e.FullName))
-        End Using
+        Assert.Equal(Databases.Select(Function(s) s & ".accdb"), Entries(Path.Combine(sTemp, "faktura51.zip")))
     End Sub
 
     <Fact>

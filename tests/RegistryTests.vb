@@ -3,6 +3,19 @@ Public Class RegistrySeed
     Implements IDisposable
     Private ReadOnly seeded As New List(Of KeyValuePair(Of RegistryKey, String))
 
+    ''' <summary>The built Access stand-in (stubs/msaccess).</summary>
+    Public Shared ReadOnly AccessStandIn As String = Path.Combine(ProgramRun.BuildFolder(Path.Combine("stubs", "msaccess")), "msaccess.exe")
+
+    ''' <summary>The lines the Access stand-in in sFolder recorded, once iCount starts have ended (sorted).</summary>
+    Public Shared Function AccessStarts(ByVal sFolder As String, ByVal iCount As Integer) As String()
+        Dim sLog As String = Path.Combine(sFolder, "msaccess.log")
+        For i As Integer = 1 To 40
+            If File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length >= iCount Then Exit For
+            Threading.Thread.Sleep(250)
+        Next
+        Return If(File.Exists(sLog), File.ReadAllLines(sLog).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray(), {})
+    End Function
+
     Public Sub Seed(ByVal root As RegistryKey, ByVal sKey As String, Optional ByVal sName As String = Nothing, Optional ByVal oValue As Object = Nothing)
         seeded.Add(New KeyValuePair(Of RegistryKey, String)(root, sKey))
         Using key As RegistryKey = root.CreateSubKey(sKey)
@@ -14,7 +27,7 @@ Public Class RegistrySeed
     Public Sub Access(ByVal sOffice As String, ByVal sFolder As String)
         Directory.CreateDirectory(sFolder)
         For Each sName As String In {"msaccess.exe", "MSACCESS.EXE"}
-            File.Copy(Path.Combine(ProgramRun.BuildFolder(Path.Combine("stubs", "msaccess")), "msaccess.exe"), Path.Combine(sFolder, sName))
+            File.Copy(AccessStandIn, Path.Combine(sFolder, sName))
         Next
         Seed(Registry.LocalMachine, sOffice & "\Access\InstallRoot", "Path", sFolder & "/")
         Seed(Registry.CurrentUser, "Software\Microsoft\Office")
@@ -37,16 +50,6 @@ Public Class RegistryTests
     Private Const TypeLib As String = "TypeLib\{712F06C2-73AC-4EBD-B024-2655C8121BC8}"
     Private Const Trusted As String = "Software\Microsoft\Office\16.0\Access\Security\Trusted Locations"
 
-    ' The lines the Access stand-in in sOffice recorded, once iCount starts have ended.
-    Private Shared Function AccessStarts(ByVal sOffice As String, ByVal iCount As Integer) As String()
-        Dim sLog As String = Path.Combine(sOffice, "msaccess.log")
-        For i As Integer = 1 To 40
-            If File.Exists(sLog) AndAlso File.ReadAllLines(sLog).Length >= iCount Then Exit For
-            Threading.Thread.Sleep(250)
-        Next
-        Return If(File.Exists(sLog), File.ReadAllLines(sLog).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray(), {})
-    End Function
-
     <Theory>
     <InlineData("001_run51", "run51.exe", "run.log", "SOFTWARE\Wow6432Node\Microsoft\Office\16.0", "Faktura.accdr")>
     <InlineData("002_run64", "run64.exe", "run64.log", "SOFTWARE\Microsoft\Office\16.0", "Faktura64.accdr")>
@@ -64,7 +67,7 @@ Public Class RegistryTests
             Assert.Equal(0, run.Run("START2", "FAKTURA|" & sExe.Replace(".exe", "")))
             Assert.Empty(run.Answered)
 
-            Assert.Equal({run.Folder & "\2" & sAccdr & vbTab & "/runtime", run.Folder & "\" & sAccdr & vbTab & "/runtime"}, AccessStarts(sOffice, 2))
+            Assert.Equal({run.Folder & "\2" & sAccdr & vbTab & "/runtime", run.Folder & "\" & sAccdr & vbTab & "/runtime"}, RegistrySeed.AccessStarts(sOffice, 2))
             Assert.Single(File.ReadAllLines(Path.Combine(run.Folder, sLog)).Where(Function(s) s.Contains("Start FAKTURA51 erfolgreich")))
             Dim sIni As String = run.ReadFile("faktura.ini")
             Assert.Contains("AktivesAccess=Access.ACCDRFile.16", sIni)
@@ -102,7 +105,7 @@ Public Class RegistryTests
                 access.Kill()
             End Using
             Assert.Contains("FAKTURA ist schon gestartet.", Assert.Single(run.Texts))
-            Assert.Empty(AccessStarts(sOffice, 0))
+            Assert.Empty(RegistrySeed.AccessStarts(sOffice, 0))
         End Using
     End Sub
 

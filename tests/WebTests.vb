@@ -87,16 +87,12 @@ Public Class WebTests
     <InlineData("002_run64", "run64.exe", "runtime/AccessRuntime_X64.exe")>
     Public Sub START_without_Access_loads_and_starts_the_runtime(ByVal sProject As String, ByVal sExe As String, ByVal sServed As String)
         Dim run As New ProgramRun(sProject, sExe)
-        Serve(sServed, "")
-        File.Copy(Path.Combine(ProgramRun.BuildFolder(Path.Combine("stubs", "msaccess")), "msaccess.exe"), Path.Combine(WebRoot, sServed), True)
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(WebRoot, sServed)))
+        File.Copy(RegistrySeed.AccessStandIn, Path.Combine(WebRoot, sServed), True)
         Assert.Equal(0, run.Run("START", "^FAKTURA"))
         Assert.Equal(2, run.Texts.Count)
         Assert.Contains("wurde geladen", run.Texts.Last())
         Assert.Equal(File.ReadAllBytes(Path.Combine(WebRoot, sServed)), File.ReadAllBytes(Path.Combine(run.Folder, Path.GetFileName(sServed))))
-        For i As Integer = 1 To 40
-            If File.Exists(Path.Combine(run.Folder, "msaccess.log")) Then Exit For
-            Threading.Thread.Sleep(250)
-        Next
-        Assert.Equal(vbLf, run.ReadFile("msaccess.log"))
+        Assert.Equal({""}, RegistrySeed.AccessStarts(run.Folder, 1))
     End Sub
 End Class
