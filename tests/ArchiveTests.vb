@@ -26,7 +26,7 @@ Public Class ArchiveTests
 
         Dim sRestore As String = Path.Combine(run.Folder, "zurueck")
         Directory.CreateDirectory(sRestore)
-        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " geheim 1"))
+        Assert.Equal(0, run.Run("RESTORE " & sRestore & " " & sArchive & " geheim 1"))
         For Each sDb As String In Databases
             Assert.Equal(File.ReadAllText(Path.Combine(sData, sDb & ".accdb")), File.ReadAllText(Path.Combine(sRestore, sDb & ".accdb")))
         Next
@@ -42,7 +42,7 @@ Public Class ArchiveTests
 
         Dim sRestore As String = Path.Combine(run.Folder, "zurueck")
         Directory.CreateDirectory(sRestore)
-        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " falsch 1", "FAKTURA Hilfsprogramm"))
+        Assert.Equal(0, run.Run("RESTORE " & sRestore & " " & sArchive & " falsch 1", "FAKTURA Hilfsprogramm"))
         Assert.Contains("Restorezip Fehler", run.ReadFile("run.log"))
         Assert.False(File.Exists(Path.Combine(sRestore, "Allgemein.accdb")))
     End Sub
@@ -125,13 +125,13 @@ Public Class ArchiveTests
         Directory.CreateDirectory(sRestore)
         File.WriteAllText(Path.Combine(sRestore, "Lager.accdb"), "bleibt")
 
-        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " # 0"))
+        Assert.Equal(0, run.Run("RESTORE " & sRestore & " " & sArchive & " # 0"))
         Assert.Equal("bleibt", File.ReadAllText(Path.Combine(sRestore, "Lager.accdb")))
         Assert.Equal(File.ReadAllText(Path.Combine(sData, "Auftrag.accdb")), File.ReadAllText(Path.Combine(sRestore, "Auftrag.accdb")))
 
-        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " # 1 SN*.accdb", "FAKTURA Hilfsprogramm"))
+        Assert.Equal(0, run.Run("RESTORE " & sRestore & " " & sArchive & " # 1 SN*.accdb", "FAKTURA Hilfsprogramm"))
         Assert.Empty(run.Answered)
-        Assert.Equal(0, run.Run("RESTORE x " & sRestore & " " & sArchive & " # 1 nix*.doc", "FAKTURA Hilfsprogramm"))
+        Assert.Equal(0, run.Run("RESTORE " & sRestore & " " & sArchive & " # 1 nix*.doc", "FAKTURA Hilfsprogramm"))
         Assert.Equal(1, run.Answered.Count)
         Assert.Contains("Restorezip Fehler", run.ReadFile("run.log"))
     End Sub

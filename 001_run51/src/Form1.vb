@@ -5,17 +5,16 @@
 ''' </summary>
 Public Class Form1
     ''' <summary>
-    ''' Unpacks files matching a mask from one ZIP archive. args(0) is the program path, args(2) a
-    ''' placeholder as in the other archive jobs, args(3) the destination folder, args(4) the archive,
-    ''' args(5) the password ("#" for none), args(6) the overwrite flag as a number and args(7) the
-    ''' file mask, "*.*" when absent.
+    ''' Unpacks files matching a mask from one ZIP archive. args(0) is the program path, args(2) the
+    ''' destination folder, args(3) the archive, args(4) the password ("#" for none), args(5) the
+    ''' overwrite flag as a number and args(6) the file mask, "*.*" when absent.
     ''' </summary>
     Public Sub Restorezip()
         Dim sArchiv, szielverzeichnis, srepair As String
         Dim lRet9 As Long
         Dim args As Array = Environment.GetCommandLineArgs
-        szielverzeichnis = Replace(args(3), "#", " ")
-        sArchiv = Replace(args(4), "#", " ")
+        szielverzeichnis = Replace(args(2), "#", " ")
+        sArchiv = Replace(args(3), "#", " ")
         ' Komprimierungstype und Zielverzeichnis festlegen
         Call sevZIP_SetLanguage(1)
         Call sevZIP_SetTempPath(sTemp)
@@ -29,9 +28,9 @@ Public Class Form1
         Dim OvWrite As Long
         Dim iEncode As Long
         Dim swork As String
-        If UBound(args, 1) >= 5 Then
-            If Not args(5) = "#" Then
-                sArchivPassword = args(5)
+        If UBound(args, 1) >= 4 Then
+            If Not args(4) = "#" Then
+                sArchivPassword = args(4)
             End If
         End If
 
@@ -41,14 +40,14 @@ Public Class Form1
             iEncode = 2
         End If
 
-        If UBound(args, 1) >= 6 Then
-            ' args(6) is converted to Long implicitly, so a non-numeric value raises a conversion
+        If UBound(args, 1) >= 5 Then
+            ' args(5) is converted to Long implicitly, so a non-numeric value raises a conversion
             ' error.
-            OvWrite = args(6)
+            OvWrite = args(5)
         Else : OvWrite = 0
         End If
-        If UBound(args, 1) >= 7 Then
-            swork = args(7)
+        If UBound(args, 1) >= 6 Then
+            swork = args(6)
         Else : swork = "*.*"
         End If
 
