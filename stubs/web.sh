@@ -1,8 +1,9 @@
 #!/usr/bin/env bash
 # Stand-in for the vendor's web server (www.vendor.example, vendor.example, downloads.vendor.example; http and
 # https): Debian's nginx on 127.0.0.1:80 and :443 serving the folder $WEB_ROOT (default /var/tmp/web-stub), which a
-# run or test fills. Licence files SN*.accdb are always refused (403), whatever the folder holds. Certificate and
-# host names: hosts.sh. Run as root; a second start replaces the first.
+# run or test fills. Licence files SN*.accdb are always refused (403), whatever the folder holds. Each request is
+# logged as "<scheme>://<host><path> <status>" in /var/tmp/web-stub-access.log. Certificate and host names: hosts.sh.
+# Run as root; a second start replaces the first.
 set -euo pipefail
 root=${WEB_ROOT:-/var/tmp/web-stub}
 bash "$(dirname "$0")/hosts.sh"
@@ -13,7 +14,8 @@ pid /var/tmp/web-stub.pid;
 error_log /var/tmp/web-stub.log;
 events {}
 http {
-  access_log /var/tmp/web-stub.log;
+  log_format stub '\$scheme://\$host\$request_uri \$status';
+  access_log /var/tmp/web-stub-access.log stub;
   server {
     listen 127.0.0.1:80;
     listen 127.0.0.1:443 ssl;

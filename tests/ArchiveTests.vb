@@ -77,6 +77,26 @@ Public Class ArchiveTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub Backup_and_RUECKSICH_run_without_mandant_and_RUECKSICH_without_password()
+        Dim sData As String = Nothing
+        Dim run As ProgramRun = Setup(sData)
+        Dim sPlain As String = Path.Combine(run.Folder, "ohne.zip")
+        Dim sLocked As String = Path.Combine(run.Folder, "mit.zip")
+        Assert.Equal(0, run.Run("BACKUP x " & sPlain & " dummy", "^FAKTURA|^run51$"))
+        Assert.Equal(0, run.Run("BACKUP x " & sLocked & " geheim", "^FAKTURA|^run51$"))
+        Assert.Empty(run.Answered)
+        Dim saved As String() = Databases.Select(Function(s) File.ReadAllText(Path.Combine(sData, s & ".accdb"))).ToArray()
+        For Each sArgs As String In {sPlain, sLocked & " geheim"}
+            For Each sDb As String In Databases
+                File.Delete(Path.Combine(sData, sDb & ".accdb"))
+            Next
+            Assert.Equal(0, run.Run("RUECKSICH x " & sArgs, "^FAKTURA|^run51$"))
+            Assert.Empty(run.Answered)
+            Assert.Equal(saved, Databases.Select(Function(s) File.ReadAllText(Path.Combine(sData, s & ".accdb"))))
+        Next
+    End Sub
+
     Private Shared Function Entries(ByVal sZip As String) As String()
         Using zip As New IO.Compression.ZipArchive(File.OpenRead(sZip))
             Return zip.Entries.Select(Function(e) e.FullName).ToArray()

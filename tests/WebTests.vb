@@ -10,16 +10,19 @@ Public Class WebTests
         Return sContent
     End Function
 
-    <Fact>
-    Public Sub WEB_SN_loads_the_six_files_of_the_folder_into_the_target()
+    <Theory>
+    <InlineData("WEB_SN")>
+    <InlineData("WEB_SN_SSL")>
+    Public Sub WEB_SN_loads_the_six_files_of_the_folder_into_the_target(ByVal sJob As String)
         Dim run As New ProgramRun("001_run51", "run51.exe")
+        Serve("index.html", "Startseite")
         Dim sFolder As String = Guid.NewGuid().ToString("N")
         Dim sTarget As String = Path.Combine(run.Folder, "update")
         Dim files As String() = {"info.dat", "Faktura64.accdr", "Faktura.chm", "run51.exe", "run64.exe", "sevZip30.dll"}
         For Each sFile As String In files
             Serve("sn/" & sFolder & "/" & sFile, sFile & " " & Guid.NewGuid().ToString())
         Next
-        Assert.Equal(0, run.Run("WEB_SN " & sTarget & "/ x 64bit " & sFolder, "FAKTURA Dienstprogramm"))
+        Assert.Equal(0, run.Run(sJob & " " & sTarget & "/ x 64bit " & sFolder, "FAKTURA Dienstprogramm"))
         For Each sFile As String In files
             Assert.Equal(File.ReadAllText(Path.Combine(WebRoot, "sn", sFolder, sFile)), File.ReadAllText(Path.Combine(sTarget, sFile)))
         Next
@@ -94,5 +97,6 @@ Public Class WebTests
         Assert.Contains("wurde geladen", run.Texts.Last())
         Assert.Equal(File.ReadAllBytes(Path.Combine(WebRoot, sServed)), File.ReadAllBytes(Path.Combine(run.Folder, Path.GetFileName(sServed))))
         Assert.Equal({""}, RegistrySeed.AccessStarts(run.Folder, 1))
+        Assert.StartsWith("https://", File.ReadAllLines("/var/tmp/web-stub-access.log").Last(Function(s) s.Contains(sServed)))
     End Sub
 End Class

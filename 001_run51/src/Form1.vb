@@ -70,6 +70,8 @@ Public Class Form1
                 End If
             End If
         End If
+        Timer1.Enabled = False
+        Visible = False
 
     End Sub
     '
@@ -100,7 +102,7 @@ Public Class Form1
         On Error GoTo Fehler
 
         Dim args As Array = Environment.GetCommandLineArgs
-        If args.Length > 4 Then
+        If args.Length > 5 Then
             If Len(args(5)) > 0 Then
                 ' args(5) is compared as a number, so "0" means no Mandant. Any other numeric
                 ' value becomes the INI prefix, e.g. "2" reads "2faktura.ini". A non-numeric value
@@ -559,7 +561,7 @@ Fehler:    ' Fehlerbehandlung
             sBase = Space(256)
             args = Environment.GetCommandLineArgs
 
-            If args.Length > 4 Then
+            If args.Length > 5 Then
                 ' Here a plain digit in args(5) is also accepted as Mandant ("2"), besides
                 ' "Prüfversion2". Anything whose Val is 0 means no Mandant.
                 mandant = args(5)
@@ -602,7 +604,7 @@ Fehler:    ' Fehlerbehandlung
 
             Call sevZIP_SetLanguage(1)
 
-            If args.Length > 3 Then
+            If args.Length > 4 Then
                 sPrüfversion = args(4)
             Else : sPrüfversion = ""
             End If

@@ -63,10 +63,10 @@ Module Program
                     Application.EnableVisualStyles()
                     Form1.Activate()
                     Form1.Restorezip()
-                ElseIf InStr(cTun, "WEB_SN", CompareMethod.Text) > 0 Then
-                    Web_SN()
                 ElseIf InStr(cTun, "WEB_SN_SSL", CompareMethod.Text) > 0 Then
                     Web_SN_SSL()
+                ElseIf InStr(cTun, "WEB_SN", CompareMethod.Text) > 0 Then
+                    Web_SN()
                 ElseIf InStr(cTun, "Jahr_check", CompareMethod.Text) > 0 Then
                     Jahr_check()
                 ElseIf InStr(cTun, "WEB_Info", CompareMethod.Text) > 0 Then
@@ -481,8 +481,7 @@ Module Program
             Loop Until File.Exists(cVorhandenLAccdb) = False
 
             Try
-                File.Delete(cVorhandenAcc)
-                File.Copy(cNeuAcc, cVorhandenAcc)
+                File.Copy(cNeuAcc, cVorhandenAcc, True)
 
                 MsgBox("Fertig" & vbCr & "Die neue Programmdatei wurde kopiert.", vbInformation, "FAKTURA Dienstprogramm")
             Catch
@@ -587,10 +586,11 @@ Module Program
 
                 arrSubKeys = rKey1.GetSubKeyNames   'alle subkeys in eine Arrayvariable einlesen
 
-                For entry = LBound(arrSubKeys) To UBound(arrSubKeys) - 1				'Alle Subkeys durchlaufen
+                For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
                         bDA_ist_schon_freigegegeben = True
+                        rKey1A.Close()
                         Exit For
                     End If
                     rKey1A.Close()
@@ -685,10 +685,11 @@ Module Program
 
                 arrSubKeys = rKey1.GetSubKeyNames   'alle subkeys in eine Arrayvariable einlesen
 
-                For entry = LBound(arrSubKeys) To UBound(arrSubKeys) - 1				'Alle Subkeys durchlaufen
+                For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
                         bDA_ist_schon_freigegegeben = True
+                        rKey1A.Close()
                         Exit For
                     End If
                     rKey1A.Close()
@@ -786,10 +787,11 @@ Module Program
 
                 arrSubKeys = rKey1.GetSubKeyNames   'alle subkeys in eine Arrayvariable einlesen
 
-                For entry = LBound(arrSubKeys) To UBound(arrSubKeys) - 1				'Alle Subkeys durchlaufen
+                For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
                         bDA_ist_schon_freigegegeben = True
+                        rKey1A.Close()
                         Exit For
                     End If
                     rKey1A.Close()
@@ -1354,6 +1356,7 @@ LError:
             NativeMethods.WritePrivateProfileString(Abschnitt3, Eintrag3, Wert3, cINIFILE)
 
         End If
+        AktivesAccess = cStandardprogramm
 
         rVersion = Registry.ClassesRoot.OpenSubKey(".pdf", False)
         If Not rVersion Is Nothing Then
@@ -1376,7 +1379,7 @@ LError:
 
         End If
 
-        Return cStandardprogramm
+        Return AktivesAccess
 
 LError:
         LOG_schreiben("Aktives Access ermitteln: " & ErrorToString())
@@ -1722,6 +1725,7 @@ LError:
         Dim cred As New NetworkCredential("", "")
         req.Credentials = cred
         Dim resp As WebResponse = req.GetResponse
+        resp.Close()
 
 
         Dim cQuelleUpdate, cZiel, cFahrschein As String
@@ -1778,22 +1782,22 @@ LError:
             cSender = cDateiInfo
             MsgBox("Die Updatedaten werden jetzt geladen. Sie erhalten einen Hinweis wenn die Daten geladen sind.", vbInformation, "FAKTURA Dienstprogramm")
 
-            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiInfo, "", "", True, 6000, True, FileIO.UICancelOption.DoNothing)
+            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiInfo, "", "", False, 6000, True, FileIO.UICancelOption.DoNothing)
 
             cSender = cDateiAccdr
-            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiAccdr, "", "", True, 6000, True, FileIO.UICancelOption.DoNothing)
+            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiAccdr, cZiel & cDateiAccdr, "", "", False, 6000, True, FileIO.UICancelOption.DoNothing)
 
             cSender = cDateiHilfe
-            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiHilfe, "", "", True, 6000, True, FileIO.UICancelOption.DoNothing)
+            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiHilfe, cZiel & cDateiHilfe, "", "", False, 6000, True, FileIO.UICancelOption.DoNothing)
 
             cSender = cDateiVersion32
-            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiVersion32, "", "", True, 6000, True, FileIO.UICancelOption.DoNothing)
+            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiVersion32, cZiel & cDateiVersion32, "", "", False, 6000, True, FileIO.UICancelOption.DoNothing)
 
             cSender = cDateiVersion64
-            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiVersion64, "", "", True, 6000, True, FileIO.UICancelOption.DoNothing)
+            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiVersion64, cZiel & cDateiVersion64, "", "", False, 6000, True, FileIO.UICancelOption.DoNothing)
 
             cSender = cDateiSevzip
-            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiInfo, cZiel & cDateiSevzip, "", "", True, 6000, True, FileIO.UICancelOption.DoNothing)
+            My.Computer.Network.DownloadFile(cQuelleUpdate & cDateiSevzip, cZiel & cDateiSevzip, "", "", False, 6000, True, FileIO.UICancelOption.DoNothing)
 
             MsgBox("Die Updatedaten wurden geladen. Sie können die neue Programmversion jetzt installieren.", vbInformation, "FAKTURA Dienstprogramm")
 
@@ -1828,7 +1832,7 @@ LError:
                 FileInUse = True
             End Try
         Else
-            FileInUse = True
+            FileInUse = False
         End If
 
     End Function

@@ -82,11 +82,11 @@ Public Module Program
                 Is64BitWin = False
             End If
             sPath = CheckAccess(Is64BitWin)
-            [cSTR] = "http://downloads.vendor.example/runtime/AccessRuntime_X64.exe"
+            [cSTR] = "https://downloads.vendor.example/runtime/AccessRuntime_X64.exe"
 
             If sPath = "" Then
                 If MsgBox("Es konnte kein Access 2010 64bit gefunden werden. Soll die AccessRuntime_X64.exe jetzt im Hintergrund geladen?" & vbNewLine & "Das kann etwas länger dauern. Sie erhalten einen Hinweis wenn der Download fertig ist.", MsgBoxStyle.YesNo, "FAKTURA 64bit") = MsgBoxResult.Yes Then
-                    My.Computer.Network.DownloadFile("http://downloads.vendor.example/runtime/AccessRuntime_X64.exe", cDirectory & "\AccessRuntime_X64.exe",
+                    My.Computer.Network.DownloadFile("https://downloads.vendor.example/runtime/AccessRuntime_X64.exe", cDirectory & "\AccessRuntime_X64.exe",
                     "", "", False, 100000, True, FileIO.UICancelOption.ThrowException)
                     MsgBox("Die AccessRuntime_X64.exe wurde geladen. Die Installion wird jetzt gestartet.", MsgBoxStyle.Information, "FAKTURA 64bit starten")
                     [cSTR] = cDirectory & "\AccessRuntime_X64.exe"
@@ -149,6 +149,7 @@ Public Module Program
                 End If
             Else
                 MsgBox("Ungültige Accessversion (vbe7)", MsgBoxStyle.Critical, "FAKTURA")
+                Exit Sub
             End If
 
             'Logtest
@@ -270,8 +271,7 @@ Public Module Program
                 Sleep(1000)
             Loop While (IO.File.Exists(cLdb))
             Try
-                IO.File.Delete(cUpdate)
-                IO.File.Copy(cARGS, cUpdate)
+                IO.File.Copy(cARGS, cUpdate, True)
                 MsgBox("Fertig" & Chr(13) & "Die neue Programmdatei wurde kopiert.", MsgBoxStyle.Information, "FAKTURA Dienstprogramm")
             Catch
                 LOG_schreiben("Fehler Update - Datei konnt nicht kopiert werden." & Str(Err.Number))
@@ -359,10 +359,11 @@ Public Module Program
             If RegTrusted Is Nothing Then
             Else
                 subkeynames = RegTrusted.GetSubKeyNames
-                For i = LBound(subkeynames) To UBound(subkeynames) - 1
+                For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
                         bPathChange = True
+                        allsubkey.Close()
                         Exit For
                     End If
                     allsubkey.Close()
@@ -439,10 +440,11 @@ Public Module Program
             If RegTrusted Is Nothing Then
             Else
                 subkeynames = RegTrusted.GetSubKeyNames
-                For i = LBound(subkeynames) To UBound(subkeynames) - 1
+                For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
                         bPathChange = True
+                        allsubkey.Close()
                         Exit For
                     End If
                     allsubkey.Close()
@@ -519,10 +521,11 @@ Public Module Program
             If RegTrusted Is Nothing Then
             Else
                 subkeynames = RegTrusted.GetSubKeyNames
-                For i = LBound(subkeynames) To UBound(subkeynames) - 1
+                For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
                         bPathChange = True
+                        allsubkey.Close()
                         Exit For
                     End If
                     allsubkey.Close()
@@ -787,6 +790,7 @@ Err_Umlaute:
             smtpMail.Send(Nachricht)
         Catch smtpEX As SmtpException
         End Try
+        Nachricht.Attachments.Dispose()
     End Sub
 
     Public Function CheckAccess(ByVal Is64BitWin As Boolean) As String
@@ -907,6 +911,7 @@ Err_Umlaute:
             cLeer = ""
             NativeMethods.WritePrivateProfileString(cPara, cK, cLeer, cINIFILE)
         End If
+        AktivesAccess = cWert
         kreg = Registry.ClassesRoot.OpenSubKey(".pdf", False)
         If kreg Is Nothing = False Then
             tkey = Registry.ClassesRoot.OpenSubKey(".pdf", False)
@@ -924,7 +929,7 @@ Err_Umlaute:
             NativeMethods.WritePrivateProfileString(cPara, cK, cLeer, cINIFILE)
         End If
 
-        Return cWert
+        Return AktivesAccess
         Exit Function
 Err_Aktive_Access:
         LOG_schreiben("Aktives Access ermitteln: " & ErrorToString())
