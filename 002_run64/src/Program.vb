@@ -19,9 +19,9 @@ Public Module Program
     Public Sub Main()
 
         Try
-            Dim clstest As Array = Environment.GetCommandLineArgs()
-            If clstest.Length > 1 Then
-                cTun = clstest(1)
+            Dim cArr As Array = Environment.GetCommandLineArgs()
+            If cArr.Length > 1 Then
+                cTun = cArr(1)
                 If InStr(cTun, "START", CompareMethod.Text) > 0 Then
                     StartFAKTURA()
                 ElseIf InStr(cTun, "AppPath", CompareMethod.Text) > 0 Then
@@ -259,33 +259,33 @@ Public Module Program
 
     Public Sub UpdateACCDE()
 
-        Dim cARGS, cUpdate, cPrg, cLdb As String
-        Dim clstest As Array = Environment.GetCommandLineArgs()
-        cARGS = Replace(clstest(2), "#", " ")
-        cUpdate = Replace(clstest(3), "#", " ")
-        cLdb = Replace(cUpdate, "accdr", "laccdb")
+        Dim cNeuAcc, cVorhandenAcc, cVorhandenLAccdb As String
+        Dim cArr As Array = Environment.GetCommandLineArgs()
+        cNeuAcc = Replace(cArr(2), "#", " ")
+        cVorhandenAcc = Replace(cArr(3), "#", " ")
+        cVorhandenLAccdb = Replace(cVorhandenAcc, "accdr", "laccdb")
 
-        If IO.File.Exists(cARGS) Then
+        If IO.File.Exists(cNeuAcc) Then
             Sleep(3000)
             Do
                 Sleep(1000)
-            Loop While (IO.File.Exists(cLdb))
+            Loop While (IO.File.Exists(cVorhandenLAccdb))
             Try
-                IO.File.Copy(cARGS, cUpdate, True)
+                IO.File.Copy(cNeuAcc, cVorhandenAcc, True)
                 MsgBox("Fertig" & Chr(13) & "Die neue Programmdatei wurde kopiert.", MsgBoxStyle.Information, "FAKTURA Dienstprogramm")
             Catch
                 LOG_schreiben("Fehler Update - Datei konnt nicht kopiert werden." & Str(Err.Number))
                 MsgBox("Fehler - Datei konnt nicht kopiert werden." & Chr(13) & Str(Err.Number), MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
             End Try
         Else
-            LOG_schreiben("Fehler - Die Updatedatei " & cARGS & " ist nicht vorhanden.")
-            MsgBox("Fehler - Die Updatedatei " & cARGS & " ist nicht vorhanden.", MsgBoxStyle.OkOnly, "FAKTURA Dienstprogramm")
+            LOG_schreiben("Fehler - Die Updatedatei " & cNeuAcc & " ist nicht vorhanden.")
+            MsgBox("Fehler - Die Updatedatei " & cNeuAcc & " ist nicht vorhanden.", MsgBoxStyle.OkOnly, "FAKTURA Dienstprogramm")
         End If
     End Sub
 
     Private Sub AppPath_Check()
         Dim RegTrusted, allsubkey, RegTrustedMember As RegistryKey
-        Dim subkeynames, clstest As Array
+        Dim subkeynames, cArr As Array
         Dim i As Long
         Dim cDirectory, cPRGorLDB As String
         Dim bPathChange As Boolean        ' Pfad verändert
@@ -293,14 +293,14 @@ Public Module Program
 
         cPRGorLDB = "PRG"
         On Error GoTo Err_AppPath_Check
-        clstest = Environment.GetCommandLineArgs()
-        If UBound(clstest) < 2 Then
+        cArr = Environment.GetCommandLineArgs()
+        If UBound(cArr) < 2 Then
             cDirectory = Application.StartupPath & "\"
-        ElseIf UBound(clstest) = 3 Then           'Mandant Pfad.lddb
-            cPRGorLDB = clstest(2)
-            cDirectory = Replace(clstest(3), "#", " ") & "\"
+        ElseIf UBound(cArr) = 3 Then           'Mandant Pfad.lddb
+            cPRGorLDB = cArr(2)
+            cDirectory = Replace(cArr(3), "#", " ") & "\"
         Else
-            cDirectory = Replace(clstest(2), "#", " ") & "\"
+            cDirectory = Replace(cArr(2), "#", " ") & "\"
         End If
         cDirectory = Replace(cDirectory, "\\", "\")
         bPathChange = False
