@@ -43,7 +43,6 @@ Public Module Program
             End If
             Application.Exit()
         Catch ex As Exception
-            Dim msg As String = ex.Message
             Dim st As String = ex.StackTrace
             Dim cstack As String = ""
             If st IsNot Nothing AndAlso st.IndexOf(":Zeile ") >= 0 Then
@@ -61,17 +60,14 @@ Public Module Program
     End Sub
 
     Private Sub StartFAKTURA()
-        Dim bConnected As Boolean
         Dim Is64BitWin As Boolean
         Dim Is64Bit As Boolean
-        Dim sX64, sPath As String
-        Dim bDLL As FileVersionInfo
-        Dim FileToDownload As System.Net.WebClient
-        Dim cDirectory, cCommonProgramFileDir, cS, cWinSysPath, cCaption As String
-        Dim [cSTR] As String
+        Dim cInstallierteVersionen As String
+        Dim fvi As FileVersionInfo
+        Dim cDirectory, cCommonProgramFileDir, cServicedatei, cTun_ACCDB, cLAccdb As String
+        Dim cURL As String
         Dim cAktivesAccess As String
-        FileToDownload = New System.Net.WebClient
-        [cSTR] = ""
+        cURL = ""
 
         Try
             cDirectory = Application.StartupPath
@@ -81,20 +77,19 @@ Public Module Program
             Else
                 Is64BitWin = False
             End If
-            sPath = CheckAccess(Is64BitWin)
-            [cSTR] = "https://downloads.vendor.example/runtime/AccessRuntime_X64.exe"
+            cInstallierteVersionen = CheckAccess(Is64BitWin)
+            cURL = "https://downloads.vendor.example/runtime/AccessRuntime_X64.exe"
 
-            If sPath = "" Then
+            If cInstallierteVersionen = "" Then
                 If MsgBox("Es konnte kein Access 2010 64bit gefunden werden. Soll die AccessRuntime_X64.exe jetzt im Hintergrund geladen?" & vbNewLine & "Das kann etwas länger dauern. Sie erhalten einen Hinweis wenn der Download fertig ist.", MsgBoxStyle.YesNo, "FAKTURA 64bit") = MsgBoxResult.Yes Then
                     My.Computer.Network.DownloadFile("https://downloads.vendor.example/runtime/AccessRuntime_X64.exe", cDirectory & "\AccessRuntime_X64.exe",
                     "", "", False, 100000, True, FileIO.UICancelOption.ThrowException)
                     MsgBox("Die AccessRuntime_X64.exe wurde geladen. Die Installion wird jetzt gestartet.", MsgBoxStyle.Information, "FAKTURA 64bit starten")
-                    [cSTR] = cDirectory & "\AccessRuntime_X64.exe"
+                    cURL = cDirectory & "\AccessRuntime_X64.exe"
                     Process.Start(cDirectory & "\AccessRuntime_X64.exe")
-                    bConnected = True
                 End If
                 Exit Sub
-            ElseIf InStr(sPath, "32", CompareMethod.Text) > 0 Then
+            ElseIf InStr(cInstallierteVersionen, "32", CompareMethod.Text) > 0 Then
                 Is64Bit = False
             Else
                 Is64Bit = True
@@ -103,7 +98,7 @@ Public Module Program
             If Registry.ClassesRoot.OpenSubKey("TypeLib\{712F06C2-73AC-4EBD-B024-2655C8121BC8}", False) Is Nothing Then
                 If Is64Bit Then
                     MsgBox("Es muss noch die Komponente TACRun64 installiert werden. Die Installation wird jetzt gestartet.", MsgBoxStyle.Critical, "FAKTURA")
-                    [cSTR] = cDirectory & "\TACRun64.exe"
+                    cURL = cDirectory & "\TACRun64.exe"
                     Process.Start(cDirectory & "\TACRun64.exe")
                 Else
                     MsgBox("Sie haben die falsche FAKTURA-Version gestartet. Passend zu der installierten 32bit Access-Version benötigen Sie die 32bit FAKTURA.", MsgBoxStyle.Critical, "FAKTURA")
@@ -114,37 +109,37 @@ Public Module Program
             AppPath_Check()
 
             cCommonProgramFileDir = Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles)
-            If InStr(sPath, "2016", CompareMethod.Text) > 0 OrElse InStr(sPath, "2013", CompareMethod.Text) > 0 Then
-            ElseIf InStr(sPath, "2010", CompareMethod.Text) > 0 Then
+            If InStr(cInstallierteVersionen, "2016", CompareMethod.Text) > 0 OrElse InStr(cInstallierteVersionen, "2013", CompareMethod.Text) > 0 Then
+            ElseIf InStr(cInstallierteVersionen, "2010", CompareMethod.Text) > 0 Then
                 If Not My.Computer.FileSystem.FileExists(cCommonProgramFileDir & "\Microsoft Shared\VBA\VBA7\vbe7.dll") Then
                     MsgBox("Sie haben die falsche FAKTURA-Version gestartet. Passend zu der installierten 32bit Access-Version benötigen Sie die 32bit FAKTURA. (vbe7)", MsgBoxStyle.Critical, "FAKTURA")
                     Exit Sub
                 End If
-                bDLL = FileVersionInfo.GetVersionInfo(cCommonProgramFileDir & "\Microsoft Shared\VBA\VBA7\vbe7.dll")
-                If bDLL.FileVersion < "7.00.1625" Then
-                    LOG_schreiben("VBE7 Version: " & CStr(bDLL.FileVersion))
+                fvi = FileVersionInfo.GetVersionInfo(cCommonProgramFileDir & "\Microsoft Shared\VBA\VBA7\vbe7.dll")
+                If fvi.FileVersion < "7.00.1625" Then
+                    LOG_schreiben("VBE7 Version: " & fvi.FileVersion)
                     'Microsoft Shared\VBA\VBA7\VBE7.DLL derzeit: 7.00.1535  Access 2010 ab 7.00.1625
                     If Is64Bit Then
-                        cS = Application.StartupPath & "\vbe72010-kb2553385-fullfile-x64-glb.exe"
+                        cServicedatei = Application.StartupPath & "\vbe72010-kb2553385-fullfile-x64-glb.exe"
                     Else
                         MsgBox("Sie haben die falsche FAKTURA-Version gestartet. Passend zu der installierten 32bit Access-Version benötigen Sie die 32bit FAKTURA.", MsgBoxStyle.Critical, "FAKTURA")
                         Exit Sub
                     End If
-                    If Dir(cS) = "" Then
+                    If Dir(cServicedatei) = "" Then
                         If MsgBox("Access 2010 benötigt noch eine Aktualisierung. Mit OK gelangen Sie zur Downloadseite der Servicedatei für Access 2010. Vorzugsweise sollten Sie Windows Update aktivieren.", MsgBoxStyle.OkCancel, "FAKTURA") = MsgBoxResult.Ok Then
                             If Is64Bit Then
-                                [cSTR] = "http://www.microsoft.com/de-de/download/details.aspx?id=28524"
+                                cURL = "http://www.microsoft.com/de-de/download/details.aspx?id=28524"
                                 Process.Start("http://www.microsoft.com/de-de/download/details.aspx?id=28524")
                             Else
-                                [cSTR] = "http://www.microsoft.com/de-de/download/details.aspx?id=28521"
+                                cURL = "http://www.microsoft.com/de-de/download/details.aspx?id=28521"
                                 Process.Start("http://www.microsoft.com/de-de/download/details.aspx?id=28521")
                             End If
                         End If
                         Exit Sub
                     End If
                     MsgBox("Access 2010 benötigt noch eine Aktualisierung. Es wird eine Servicedatei gestartet.", MsgBoxStyle.Critical, "FAKTURA")
-                    [cSTR] = cS
-                    Process.Start(cS)
+                    cURL = cServicedatei
+                    Process.Start(cServicedatei)
                     Exit Sub
                 End If
             Else
@@ -154,53 +149,49 @@ Public Module Program
 
             'Logtest
             If Dir(Application.StartupPath & "\run64.log") = "" Then
-                LOG_schreiben("Start FAKTURA51 erfolgreich. " & IIf(Is64BitWin, "Win64 ", "Win32 ") & My.Computer.Info.OSFullName & IIf(Is64Bit, " Access64 ", " Access32 ") & sPath)
+                LOG_schreiben("Start FAKTURA51 erfolgreich. " & IIf(Is64BitWin, "Win64 ", "Win32 ") & My.Computer.Info.OSFullName & IIf(Is64Bit, " Access64 ", " Access32 ") & cInstallierteVersionen)
             ElseIf LOG_vorhanden("erfolgreich") = False Then
-                LOG_schreiben("Start FAKTURA51 erfolgreich. " & IIf(Is64BitWin, "Win64 ", "Win32 ") & My.Computer.Info.OSFullName & IIf(Is64Bit, " Access64 ", " Access32 ") & sPath)
-            Else
+                LOG_schreiben("Start FAKTURA51 erfolgreich. " & IIf(Is64BitWin, "Win64 ", "Win32 ") & My.Computer.Info.OSFullName & IIf(Is64Bit, " Access64 ", " Access32 ") & cInstallierteVersionen)
             End If
 
             cAktivesAccess = AktivesAccess()
-            If Val(Mid(sPath, 7, 4)) >= 2010 Then
+            If Val(Mid(cInstallierteVersionen, 7, 4)) >= 2010 Then
                 If Len(cTun) > 5 Then
-                    cS = Mid(cTun, 6, 1)
+                    cTun_ACCDB = Mid(cTun, 6, 1)
                 Else
-                    cS = ""
+                    cTun_ACCDB = ""
                 End If
                 If Is64Bit Then
-                    [cSTR] = cDirectory & "\" & cS & "Faktura64.accdr"
-                    cCaption = cDirectory & "\" & cS & "Faktura64.laccdb"
+                    cURL = cDirectory & "\" & cTun_ACCDB & "Faktura64.accdr"
+                    cLAccdb = cDirectory & "\" & cTun_ACCDB & "Faktura64.laccdb"
                 Else
-                    [cSTR] = cDirectory & "\" & cS & "Faktura.accdr"
-                    cCaption = cDirectory & "\" & cS & "Faktura.laccdb"
+                    cURL = cDirectory & "\" & cTun_ACCDB & "Faktura.accdr"
+                    cLAccdb = cDirectory & "\" & cTun_ACCDB & "Faktura.laccdb"
                 End If
-                If IO.File.Exists(cCaption) Then
+                If IO.File.Exists(cLAccdb) Then
                     If Diagnostics.Process.GetProcessesByName("msaccess").Length > 0 Then
                         MsgBox("FAKTURA ist schon gestartet.", vbOKOnly + vbCritical, "FAKTURA starten")
                         Exit Sub
                     End If
                 End If
-                If IO.File.Exists([cSTR]) Then
-                    Process.Start(cInstallroot & "MSACCESS.EXE", Chr(34) & [cSTR] & Chr(34) & " /runtime")
+                If IO.File.Exists(cURL) Then
+                    Process.Start(cInstallroot & "MSACCESS.EXE", """" & cURL & """ /runtime")
                 Else
-                    MsgBox("Programmdatei nicht vorhanden." & vbNewLine & [cSTR], vbOKOnly + vbCritical, "FAKTURA starten")
+                    MsgBox("Programmdatei nicht vorhanden." & vbNewLine & cURL, vbOKOnly + vbCritical, "FAKTURA starten")
                 End If
             Else
-                LOG_schreiben("Start FAKTURA51 " & IIf(Is64BitWin, "Win64 ", "Win32 ") & IIf(Is64Bit, "Access64 ", "Access32 ") & sPath & "Aktives Access:" & cAktivesAccess)
+                LOG_schreiben("Start FAKTURA51 " & IIf(Is64BitWin, "Win64 ", "Win32 ") & IIf(Is64Bit, "Access64 ", "Access32 ") & cInstallierteVersionen & "Aktives Access:" & cAktivesAccess)
                 MsgBox("Falsche oder keine Accessversion aktiv. Benötigt wird Access ab Version 2010", vbOKOnly + vbCritical, "FAKTURA starten")
             End If
 
-            Exit Sub
-
         Catch ex As Exception
-            Dim msg As String = ex.Message
             Dim st As String = ex.StackTrace
             Dim cstack As String = ""
             If st IsNot Nothing AndAlso st.IndexOf(":Zeile ") >= 0 Then
                 cstack = st.Substring(st.IndexOf(":Zeile "))
                 cstack = cstack.Substring(1)
             End If
-            LOG_schreiben("Start FAKTURA: " & ErrorToString() & cstack & " - " & [cSTR])
+            LOG_schreiben("Start FAKTURA: " & ErrorToString() & cstack & " - " & cURL)
             MsgBox(ErrorToString(), MsgBoxStyle.Critical)
         End Try
 
@@ -246,7 +237,7 @@ Public Module Program
             smtpMail.Credentials = New System.Net.NetworkCredential("support@vendor.example", cCD & cCD1 & cCD2)
             Try
                 smtpMail.Send(Nachricht)
-                MsgBox("Fertig" & Chr(13) & "Die Anfrage wurde versandt.", MsgBoxStyle.Information, "FAKTURA Dienstprogramm")
+                MsgBox("Fertig" & vbCr & "Die Anfrage wurde versandt.", MsgBoxStyle.Information, "FAKTURA Dienstprogramm")
             Catch smtpEX As SmtpException
                 MsgBox("Fehler - die Anfrage konnte nicht versandt werden.", MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
             End Try
@@ -272,10 +263,10 @@ Public Module Program
             Loop While (IO.File.Exists(cVorhandenLAccdb))
             Try
                 IO.File.Copy(cNeuAcc, cVorhandenAcc, True)
-                MsgBox("Fertig" & Chr(13) & "Die neue Programmdatei wurde kopiert.", MsgBoxStyle.Information, "FAKTURA Dienstprogramm")
+                MsgBox("Fertig" & vbCr & "Die neue Programmdatei wurde kopiert.", MsgBoxStyle.Information, "FAKTURA Dienstprogramm")
             Catch
                 LOG_schreiben("Fehler Update - Datei konnt nicht kopiert werden." & Str(Err.Number))
-                MsgBox("Fehler - Datei konnt nicht kopiert werden." & Chr(13) & Str(Err.Number), MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
+                MsgBox("Fehler - Datei konnt nicht kopiert werden." & vbCr & Str(Err.Number), MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
             End Try
         Else
             LOG_schreiben("Fehler - Die Updatedatei " & cNeuAcc & " ist nicht vorhanden.")
@@ -735,10 +726,10 @@ Err_Umlaute:
         Dim cLogFehlerName As String
         cLogFehlerName = Application.StartupPath & "\run64.log"
         Try
-            My.Computer.FileSystem.WriteAllText(cLogFehlerName, cText & Chr(13) & Chr(10), True)
+            My.Computer.FileSystem.WriteAllText(cLogFehlerName, cText & vbCrLf, True)
             RunErrorMeld()
         Catch
-            MsgBox("Fehler beim Schreiben in die run64.log. " & Chr(13) & Chr(10) & ErrorToString(), MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
+            MsgBox("Fehler beim Schreiben in die run64.log. " & vbCrLf & ErrorToString(), MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
         End Try
     End Sub
 
