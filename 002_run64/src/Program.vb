@@ -199,18 +199,15 @@ Public Module Program
     End Sub
 
     Public Sub Support_senden()
-        Dim clinieninfoX As String
-        Dim [cSTR], cSupport, cFehler, cRun, cDirectory As String
+        Dim cSupport, cFehler, cRun, cDirectory As String
         Dim smtpMail As SmtpClient
-        Dim Nachricht, Antwort As MailMessage
+        Dim Nachricht As MailMessage
         Dim Anhang, anhangFehler, anhangRun As Attachment
-        clinieninfoX = "Support@vendor.example"
         Nachricht = New MailMessage
-        Nachricht.From = New MailAddress(clinieninfoX, "FAKTURA 51")
+        Nachricht.From = New MailAddress("Support@vendor.example", "FAKTURA 51")
         Nachricht.To.Add(New MailAddress("Support@vendor.example", "FAKTURA"))
         Nachricht.Subject = "Supportanfrage FAKTURA 51"
-        [cSTR] = "Anfrage vom " & vbNewLine & CStr(Date.Now())
-        Nachricht.Body = [cSTR]
+        Nachricht.Body = "Anfrage vom " & vbNewLine & Date.Now()
         Nachricht.Headers.Add("X-Mailer", "FAKTURA 51 Anfrage")
 
         cDirectory = Application.StartupPath
@@ -735,18 +732,15 @@ Err_Umlaute:
 
     Public Sub RunErrorMeld()
 
-        Dim clinieninfoX As String
-        Dim [cSTR], cSupport, cFehler, cRun, cDirectory As String
+        Dim cSupport, cFehler, cRun, cDirectory As String
         Dim smtpMail As SmtpClient
-        Dim Nachricht, Antwort As MailMessage
+        Dim Nachricht As MailMessage
         Dim Anhang, anhangFehler, anhangRun, anhangIni As Attachment
-        clinieninfoX = "Support@vendor.example"
         Nachricht = New MailMessage
-        Nachricht.From = New MailAddress(clinieninfoX, "FAKTURA 51")
+        Nachricht.From = New MailAddress("Support@vendor.example", "FAKTURA 51")
         Nachricht.To.Add(New MailAddress("Support@vendor.example", "FAKTURA"))
         Nachricht.Subject = "Startproblem FAKTURA 51"
-        [cSTR] = "Anfrage vom " & vbNewLine & CStr(Date.Now())
-        Nachricht.Body = [cSTR]
+        Nachricht.Body = "Anfrage vom " & vbNewLine & Date.Now()
         Nachricht.Headers.Add("X-Mailer", "FAKTURA 51 Startproblem")
 
         cDirectory = Application.StartupPath
