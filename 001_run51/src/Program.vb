@@ -502,7 +502,7 @@ Module Program
 
         Dim arrSubKeys As Array
         Dim entry As Long
-        Dim bDA_ist_schon_freigegegeben As Boolean
+        Dim bDA_ist_schon_freigegeben As Boolean
         Dim cArr As Array
 
         Dim sSender As String
@@ -526,7 +526,7 @@ Module Program
         End If
         cPfadDisplay = Replace(cPfadDisplay, "\\", "\")
 
-        bDA_ist_schon_freigegegeben = False
+        bDA_ist_schon_freigegeben = False
         sSender = cPfadDisplay
 
         cACVersionOK = CheckAccess(Environment.Is64BitOperatingSystem)
@@ -589,7 +589,7 @@ Module Program
                 For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
-                        bDA_ist_schon_freigegegeben = True
+                        bDA_ist_schon_freigegeben = True
                         rKey1A.Close()
                         Exit For
                     End If
@@ -602,7 +602,7 @@ Module Program
                     rKey1A.SetValue("AllowNetworkLocations", 1)
                 End If
 
-                If bDA_ist_schon_freigegegeben = False Then
+                If bDA_ist_schon_freigegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                         cAcVers = "FAKTURA51_PRG"
@@ -688,7 +688,7 @@ Module Program
                 For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
-                        bDA_ist_schon_freigegegeben = True
+                        bDA_ist_schon_freigegeben = True
                         rKey1A.Close()
                         Exit For
                     End If
@@ -701,7 +701,7 @@ Module Program
                     rKey1A.SetValue("AllowNetworkLocations", 1)
                 End If
 
-                If bDA_ist_schon_freigegegeben = False Then
+                If bDA_ist_schon_freigegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                         cAcVers = "FAKTURA51_PRG"
@@ -790,7 +790,7 @@ Module Program
                 For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
-                        bDA_ist_schon_freigegegeben = True
+                        bDA_ist_schon_freigegeben = True
                         rKey1A.Close()
                         Exit For
                     End If
@@ -803,7 +803,7 @@ Module Program
                     rKey1A.SetValue("AllowNetworkLocations", 1)
                 End If
 
-                If bDA_ist_schon_freigegegeben = False Then
+                If bDA_ist_schon_freigegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                         cAcVers = "FAKTURA51_PRG"

@@ -272,11 +272,11 @@ Public Module Program
     End Sub
 
     Private Sub AppPath_Check()
-        Dim RegTrusted, allsubkey, RegTrustedMember As RegistryKey
+        Dim RegTrusted, allsubkey As RegistryKey
         Dim subkeynames, cArr As Array
         Dim i As Long
         Dim cDirectory, cPRGorLDB As String
-        Dim bPathChange As Boolean        ' Pfad verändert
+        Dim bDA_ist_schon_freigegeben As Boolean
         Dim kontext As String = "Start"
 
         cPRGorLDB = "PRG"
@@ -291,17 +291,17 @@ Public Module Program
             cDirectory = Replace(cArr(2), "#", " ") & "\"
         End If
         cDirectory = Replace(cDirectory, "\\", "\")
-        bPathChange = False
+        bDA_ist_schon_freigegeben = False
         kontext = cDirectory
         Dim Is64BitWin As Boolean
-        Dim sPath As String
+        Dim cACVersionOK As String
         If Environment.Is64BitOperatingSystem() Then
             Is64BitWin = True
         Else
             Is64BitWin = False
         End If
-        sPath = CheckAccess(Is64BitWin)
-        If InStr(sPath, "2016", CompareMethod.Text) > 0 Then
+        cACVersionOK = CheckAccess(Is64BitWin)
+        If InStr(cACVersionOK, "2016", CompareMethod.Text) > 0 Then
             RegTrusted = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0", False)
             kontext = "RegKey1"
             If RegTrusted Is Nothing Then
@@ -350,7 +350,7 @@ Public Module Program
                 For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
-                        bPathChange = True
+                        bDA_ist_schon_freigegeben = True
                         allsubkey.Close()
                         Exit For
                     End If
@@ -360,7 +360,7 @@ Public Module Program
                 If CStr(allsubkey.GetValue("AllowNetworkLocations")) <> 1 Then
                     allsubkey.SetValue("AllowNetworkLocations", 1)
                 End If
-                If bPathChange = False Then
+                If bDA_ist_schon_freigegeben = False Then
                     If cPRGorLDB = "PRG" Then
                         allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                     Else
@@ -382,7 +382,7 @@ Public Module Program
                 End If
             End If
             RegTrusted.Close()
-        ElseIf InStr(sPath, "2013", CompareMethod.Text) > 0 Then
+        ElseIf InStr(cACVersionOK, "2013", CompareMethod.Text) > 0 Then
             RegTrusted = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0", False)
             kontext = "RegKey1"
             If RegTrusted Is Nothing Then
@@ -431,7 +431,7 @@ Public Module Program
                 For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
-                        bPathChange = True
+                        bDA_ist_schon_freigegeben = True
                         allsubkey.Close()
                         Exit For
                     End If
@@ -441,7 +441,7 @@ Public Module Program
                 If CStr(allsubkey.GetValue("AllowNetworkLocations")) <> 1 Then
                     allsubkey.SetValue("AllowNetworkLocations", 1)
                 End If
-                If bPathChange = False Then
+                If bDA_ist_schon_freigegeben = False Then
                     If cPRGorLDB = "PRG" Then
                         allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                     Else
@@ -463,7 +463,7 @@ Public Module Program
                 End If
             End If
             RegTrusted.Close()
-        ElseIf InStr(sPath, "2010", CompareMethod.Text) > 0 Then
+        ElseIf InStr(cACVersionOK, "2010", CompareMethod.Text) > 0 Then
             RegTrusted = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0", False)
             kontext = "RegKey1"
             If RegTrusted Is Nothing Then
@@ -512,7 +512,7 @@ Public Module Program
                 For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
-                        bPathChange = True
+                        bDA_ist_schon_freigegeben = True
                         allsubkey.Close()
                         Exit For
                     End If
@@ -522,7 +522,7 @@ Public Module Program
                 If CStr(allsubkey.GetValue("AllowNetworkLocations")) <> 1 Then
                     allsubkey.SetValue("AllowNetworkLocations", 1)
                 End If
-                If bPathChange = False Then
+                If bDA_ist_schon_freigegeben = False Then
                     If cPRGorLDB = "PRG" Then
                         allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                     Else
@@ -545,8 +545,8 @@ Public Module Program
             End If
             RegTrusted.Close()
         Else
-            LOG_schreiben("Sicherer Speicherort: Ungültige Accessversion; " & sPath)
-            MsgBox("Sicherer Speicherort: " & sPath & " wird nicht unterstützt.", MsgBoxStyle.Critical)
+            LOG_schreiben("Sicherer Speicherort: Ungültige Accessversion; " & cACVersionOK)
+            MsgBox("Sicherer Speicherort: " & cACVersionOK & " wird nicht unterstützt.", MsgBoxStyle.Critical)
         End If
         Exit Sub
 Err_AppPath_Check:
