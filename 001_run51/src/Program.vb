@@ -850,7 +850,7 @@ LOC_ERROR:
     Private Sub Umlaute()
         Dim rKey1, rKey2 As Microsoft.Win32.RegistryKey
         Dim rKey01, rKey02 As Microsoft.Win32.RegistryKey
-        Dim bJA, bNEIN As Boolean
+        Dim bWow6432, bNormal As Boolean
         Dim sTemp As String = Space(256)
 
         On Error GoTo MAKRO_ERROR
@@ -859,8 +859,8 @@ LOC_ERROR:
         NativeMethods.GetPrivateProfileString("Admin", "Accessversion", "", sTemp, 256, cINIFILE)
         sTemp = Left(sTemp, 2)
 
-        bJA = False
-        bNEIN = False
+        bWow6432 = False
+        bNormal = False
 
         If sTemp = "17" Then
             rKey1 = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\ClickToRun\REGISTRY\MACHINE\Software\Wow6432Node\Microsoft\Office\17.0\Access Connectivity Engine\Engines\Xbase", True)
@@ -870,7 +870,7 @@ LOC_ERROR:
                 If CStr(rKey2.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey2.SetValue("DataCodePage", "ANSI")
                 End If
-                bJA = True
+                bWow6432 = True
                 rKey2.Close()
                 rKey1.Close()
             End If
@@ -882,7 +882,7 @@ LOC_ERROR:
                 If CStr(rKey02.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey02.SetValue("DataCodePage", "ANSI")
                 End If
-                bNEIN = True
+                bNormal = True
                 rKey02.Close()
                 rKey01.Close()
             End If
@@ -894,7 +894,7 @@ LOC_ERROR:
                 If CStr(rKey2.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey2.SetValue("DataCodePage", "ANSI")
                 End If
-                bJA = True
+                bWow6432 = True
                 rKey2.Close()
                 rKey1.Close()
             End If
@@ -906,7 +906,7 @@ LOC_ERROR:
                 If CStr(rKey02.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey02.SetValue("DataCodePage", "ANSI")
                 End If
-                bNEIN = True
+                bNormal = True
                 rKey02.Close()
                 rKey01.Close()
             End If
@@ -918,7 +918,7 @@ LOC_ERROR:
                 If CStr(rKey2.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey2.SetValue("DataCodePage", "ANSI")
                 End If
-                bJA = True
+                bWow6432 = True
                 rKey2.Close()
                 rKey1.Close()
             End If
@@ -930,7 +930,7 @@ LOC_ERROR:
                 If CStr(rKey02.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey02.SetValue("DataCodePage", "ANSI")
                 End If
-                bNEIN = True
+                bNormal = True
                 rKey02.Close()
                 rKey01.Close()
             End If
@@ -942,7 +942,7 @@ LOC_ERROR:
                 If CStr(rKey2.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey2.SetValue("DataCodePage", "ANSI")
                 End If
-                bJA = True
+                bWow6432 = True
                 rKey2.Close()
                 rKey1.Close()
             End If
@@ -954,7 +954,7 @@ LOC_ERROR:
                 If CStr(rKey02.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey02.SetValue("DataCodePage", "ANSI")
                 End If
-                bNEIN = True
+                bNormal = True
                 rKey02.Close()
                 rKey01.Close()
             End If
@@ -968,7 +968,7 @@ LOC_ERROR:
                 If CStr(rKey2.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey2.SetValue("DataCodePage", "ANSI")
                 End If
-                bJA = True
+                bWow6432 = True
                 rKey2.Close()
                 rKey1.Close()
             End If
@@ -980,20 +980,20 @@ LOC_ERROR:
                 If CStr(rKey02.GetValue("DataCodePage")) <> "ANSI" Then
                     rKey02.SetValue("DataCodePage", "ANSI")
                 End If
-                bNEIN = True
+                bNormal = True
                 rKey02.Close()
                 rKey01.Close()
             End If
 
         End If
 
-        If bJA = True Then
+        If bWow6432 = True Then
             NativeMethods.WritePrivateProfileString("Umlaute", "Wow6432", "ANSI", cINIFILE)
         Else
             NativeMethods.WritePrivateProfileString("Umlaute", "Wow6432", "", cINIFILE)
         End If
 
-        If bNEIN = True Then
+        If bNormal = True Then
             NativeMethods.WritePrivateProfileString("Umlaute", "Normal", "ANSI", cINIFILE)
         Else
             NativeMethods.WritePrivateProfileString("Umlaute", "Normal", "", cINIFILE)

@@ -556,19 +556,16 @@ Err_AppPath_Check:
 
     Private Sub Umlaute()
         Dim RegArtName, RegArt, RegName As RegistryKey
-        Dim sKey As String
-        Dim bX64, bX32 As Boolean
+        Dim bWow6432, bNormal As Boolean
         Dim sAcc As String
         sAcc = Space(256)
-        Dim lngStringSize As Long
-        Dim cWertX, cPara, cWert As String                      'Filter-Text
 
         On Error GoTo Err_Umlaute
-        cINIFILE = Application.StartupPath & ("\faktura.ini")
-        lngStringSize = NativeMethods.GetPrivateProfileString("Admin", "Accessversion", "", sAcc, 256, cINIFILE)
+        cINIFILE = Application.StartupPath & "\faktura.ini"
+        NativeMethods.GetPrivateProfileString("Admin", "Accessversion", "", sAcc, 256, cINIFILE)
         sAcc = Left(sAcc, 2)
-        bX64 = False
-        bX32 = False
+        bWow6432 = False
+        bNormal = False
         If sAcc = "17" Then
             'Zugriff auf die Registry
             RegArt = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\ClickToRun\REGISTRY\MACHINE\Software\Wow6432Node\Microsoft\Office\17.0\Access Connectivity Engine\Engines\Xbase", True)
@@ -578,7 +575,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX64 = True
+                bWow6432 = True
                 RegName.Close()
                 RegArt.Close()
             End If
@@ -589,7 +586,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX32 = True
+                bNormal = True
                 RegName.Close()
                 RegArtName.Close()
             End If
@@ -601,7 +598,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX64 = True
+                bWow6432 = True
                 RegName.Close()
                 RegArt.Close()
             End If
@@ -612,7 +609,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX32 = True
+                bNormal = True
                 RegName.Close()
                 RegArtName.Close()
             End If
@@ -625,7 +622,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX64 = True
+                bWow6432 = True
                 RegName.Close()
                 RegArt.Close()
             End If
@@ -636,7 +633,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX32 = True
+                bNormal = True
                 RegName.Close()
                 RegArtName.Close()
             End If
@@ -649,7 +646,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX64 = True
+                bWow6432 = True
                 RegName.Close()
                 RegArt.Close()
             End If
@@ -660,7 +657,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX32 = True
+                bNormal = True
                 RegName.Close()
                 RegArtName.Close()
             End If
@@ -673,7 +670,7 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX64 = True
+                bWow6432 = True
                 RegName.Close()
                 RegArt.Close()
             End If
@@ -684,34 +681,22 @@ Err_AppPath_Check:
                 If CStr(RegName.GetValue("DataCodePage")) <> "ANSI" Then
                     RegName.SetValue("DataCodePage", "ANSI")                'Ansi
                 End If
-                bX32 = True
+                bNormal = True
                 RegName.Close()
                 RegArtName.Close()
             End If
         End If
 
 
-        If bX64 = True Then
-            sKey = "Umlaute"
-            cPara = "Wow6432"
-            cWert = "ANSI"
-            NativeMethods.WritePrivateProfileString(sKey, cPara, cWert, cINIFILE)
+        If bWow6432 = True Then
+            NativeMethods.WritePrivateProfileString("Umlaute", "Wow6432", "ANSI", cINIFILE)
         Else
-            sKey = "Umlaute"
-            cPara = "Wow6432"
-            cWert = ""
-            NativeMethods.WritePrivateProfileString(sKey, cPara, cWert, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Umlaute", "Wow6432", "", cINIFILE)
         End If
-        If bX32 = True Then
-            sKey = "Umlaute"
-            cPara = "Normal"
-            cWert = "ANSI"
-            NativeMethods.WritePrivateProfileString(sKey, cPara, cWert, cINIFILE)
+        If bNormal = True Then
+            NativeMethods.WritePrivateProfileString("Umlaute", "Normal", "ANSI", cINIFILE)
         Else
-            sKey = "Umlaute"
-            cPara = "Normal"
-            cWert = ""
-            NativeMethods.WritePrivateProfileString(sKey, cPara, cWert, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Umlaute", "Normal", "", cINIFILE)
         End If
         Exit Sub
 Err_Umlaute:
