@@ -705,10 +705,10 @@ Err_Umlaute:
     End Sub
 
     Public Sub LOG_schreiben(ByVal cText As String)
-        Dim cLogFehlerName As String
-        cLogFehlerName = Application.StartupPath & "\run64.log"
+        Dim cRunLOG As String
+        cRunLOG = Application.StartupPath & "\run64.log"
         Try
-            My.Computer.FileSystem.WriteAllText(cLogFehlerName, cText & vbCrLf, True)
+            My.Computer.FileSystem.WriteAllText(cRunLOG, cText & vbCrLf, True)
             RunErrorMeld()
         Catch
             MsgBox("Fehler beim Schreiben in die run64.log. " & vbCrLf & ErrorToString(), MsgBoxStyle.Critical, "FAKTURA Dienstprogramm")
@@ -860,9 +860,8 @@ Err_Umlaute:
     End Function
 
     Public Function AktivesAccess() As String
-        Dim bInstall As Boolean
         Dim kreg, tkey As RegistryKey
-        Dim cK, cWert, cPara, cLeer As String
+        Dim cWert As String
         On Error GoTo Err_Aktive_Access
         cINIFILE = Application.StartupPath & "\faktura.ini"
         kreg = Registry.ClassesRoot.OpenSubKey(".accdr", False)
@@ -870,16 +869,11 @@ Err_Umlaute:
             tkey = Registry.ClassesRoot.OpenSubKey(".accdr", False)
             cWert = CStr(tkey.GetValue(""))
             tkey.Close()
-            cK = "Standardprogramme"
-            cPara = "AktivesAccess"
-            NativeMethods.WritePrivateProfileString(cK, cPara, cWert, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "AktivesAccess", cWert, cINIFILE)
             kreg.Close()
         Else
             cWert = "Kein Standardprogramm für .accdr gefunden"
-            cPara = "Standardprogramme"
-            cK = "AktivesAccess"
-            cLeer = ""
-            NativeMethods.WritePrivateProfileString(cPara, cK, cLeer, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "AktivesAccess", "", cINIFILE)
         End If
         AktivesAccess = cWert
         kreg = Registry.ClassesRoot.OpenSubKey(".pdf", False)
@@ -887,20 +881,14 @@ Err_Umlaute:
             tkey = Registry.ClassesRoot.OpenSubKey(".pdf", False)
             cWert = CStr(tkey.GetValue(""))
             tkey.Close()
-            cK = "Standardprogramme"
-            cPara = "PDF"
-            NativeMethods.WritePrivateProfileString(cK, cPara, cWert, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", cWert, cINIFILE)
             kreg.Close()
         Else
             cWert = "Kein Standardprogramm für .pdf gefunden"
-            cPara = "Standardprogramme"
-            cK = "PDF"
-            cLeer = ""
-            NativeMethods.WritePrivateProfileString(cPara, cK, cLeer, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", "", cINIFILE)
         End If
 
         Return AktivesAccess
-        Exit Function
 Err_Aktive_Access:
         LOG_schreiben("Aktives Access ermitteln: " & ErrorToString())
         MsgBox("Aktives Access ermitteln: " & ErrorToString(), MsgBoxStyle.Critical)
