@@ -103,9 +103,8 @@ Module Program
 
             Application.Exit()
         Catch ex As Exception
-            Dim cMeld, cZeile As String
+            Dim cZeile As String
 
-            cMeld = ex.Message
             cZeile = ex.StackTrace
             If cZeile.IndexOf(":Zeile ") >= 0 Then
                 cZeile = cZeile.Substring(cZeile.IndexOf(":Zeile "))
@@ -133,7 +132,7 @@ Module Program
 
         Dim cPfad As String
         Dim bWin64, b64 As Boolean
-        Dim cVorlage, cServicedatei As String
+        Dim cCommonProgramFileDir, cServicedatei As String
 
         Dim cInstallierteVersionen, cAkt_Access As String
 
@@ -181,15 +180,15 @@ Module Program
 
             AppPath_Check() 'AccessPfad anlegen
 
-            cVorlage = Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles)
+            cCommonProgramFileDir = Environment.GetFolderPath(Environment.SpecialFolder.CommonProgramFiles)
 
             If InStr(cInstallierteVersionen, "2016", CompareMethod.Text) <= 0 And InStr(cInstallierteVersionen, "2013", CompareMethod.Text) <= 0 Then
-                If My.Computer.FileSystem.FileExists(cVorlage & "\Microsoft Shared\VBA\VBA7\vbe7.dll") = False Then
+                If My.Computer.FileSystem.FileExists(cCommonProgramFileDir & "\Microsoft Shared\VBA\VBA7\vbe7.dll") = False Then
                     MsgBox("Sie haben die falsche FAKTURA-Version gestartet. Passend zu der installierten 64bit Access-Version benötigen Sie die 64bit FAKTURA. (vbe7)", MsgBoxStyle.Critical, "FAKTURA")
                     Exit Sub
                 Else
-                    If FileVersionInfo.GetVersionInfo(cVorlage & "\Microsoft Shared\VBA\VBA7\vbe7.dll").FileVersion < "7.00.1625" Then
-                        LOG_schreiben("VBE7 Version: " & FileVersionInfo.GetVersionInfo(cVorlage & "\Microsoft Shared\VBA\VBA7\vbe7.dll").FileVersion)
+                    If FileVersionInfo.GetVersionInfo(cCommonProgramFileDir & "\Microsoft Shared\VBA\VBA7\vbe7.dll").FileVersion < "7.00.1625" Then
+                        LOG_schreiben("VBE7 Version: " & FileVersionInfo.GetVersionInfo(cCommonProgramFileDir & "\Microsoft Shared\VBA\VBA7\vbe7.dll").FileVersion)
                         If b64 = True Then
                             MsgBox("Sie haben die falsche FAKTURA-Version gestartet. Passend zu der installierten 64bit Access-Version benötigen Sie die 64bit FAKTURA.", MsgBoxStyle.Critical, "FAKTURA")
                             Exit Sub
@@ -262,9 +261,8 @@ Module Program
             End If
 
         Catch ex As Exception
-            Dim cMeld, cZeile As String
+            Dim cZeile As String
 
-            cMeld = ex.Message
             cZeile = ex.StackTrace
             If cZeile.IndexOf(":Zeile ") >= 0 Then
                 cZeile = cZeile.Substring(cZeile.IndexOf(":Zeile "))
@@ -279,7 +277,7 @@ Module Program
 
     Private Sub Web_SN()
 
-        Dim cQuelleUpdate, cZiel, cFahrschein As String
+        Dim cQuelleUpdate, cZiel, cVersion As String
         Dim cDateiInfo, cDateiAccdr, cDateiHilfe, cDateiVersion32, cDateiVersion64, cDateiSevzip As String
         Dim cArr As Array, iAntz As Integer
         Dim WebClientOK As WebClient
@@ -292,10 +290,10 @@ Module Program
         cINIFILE = Application.StartupPath & "\faktura.ini"
 
         NativeMethods.GetPrivateProfileString("Admin", "Version", "", sTemp, 256, cINIFILE)
-        cFahrschein = Left(sTemp, NativeMethods.lstrlen(sTemp))
+        cVersion = Left(sTemp, NativeMethods.lstrlen(sTemp))
 
         iAntz = cArr.Length
-        If cFahrschein = "CH" Then
+        If cVersion = "CH" Then
             If iAntz >= 6 Then
                 cQuelleUpdate = "https://www.vendor.example/CH/sn/" & cArr(5) & "/"
             Else
@@ -498,7 +496,7 @@ Module Program
 
 
         Dim rKey1, rKey1A As RegistryKey
-        Dim cAcVers, cACVersionOK, cAccessRoot As String
+        Dim cSpeicherort, cACVersionOK, cAccessRoot As String
 
         Dim arrSubKeys As Array
         Dim entry As Long
@@ -605,11 +603,11 @@ Module Program
                 If bDA_ist_schon_freigegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
-                        cAcVers = "FAKTURA51_PRG"
+                        cSpeicherort = "FAKTURA51_PRG"
                     Else
                         'Zusatzname anhängen falls mehrere PRG-Versionen ausgeführt werden. Hauptname FAKTURA51_ muss erhalten bleiben!
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\FAKTURA51_" & cPfadSchluessel, True)
-                        cAcVers = "FAKTURA51_" & cPfadSchluessel
+                        cSpeicherort = "FAKTURA51_" & cPfadSchluessel
                     End If
                     If rKey1A Is Nothing Then
                         If cPfadSchluessel = "PRG" Then
@@ -704,13 +702,13 @@ Module Program
                 If bDA_ist_schon_freigegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
-                        cAcVers = "FAKTURA51_PRG"
+                        cSpeicherort = "FAKTURA51_PRG"
                     Else
                         'Zusatzname anhängen falls mehrere PRG-Versionen ausgeführt werden. Hauptname FAKTURA51_ muss erhalten bleiben!
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\FAKTURA51_" & cPfadSchluessel, True)
-                        cAcVers = "FAKTURA51_" & cPfadSchluessel
+                        cSpeicherort = "FAKTURA51_" & cPfadSchluessel
                     End If
-                    Registry.CurrentUser.DeleteSubKey(cAccessRoot & "\" & cAcVers, False)
+                    Registry.CurrentUser.DeleteSubKey(cAccessRoot & "\" & cSpeicherort, False)
 
                     If rKey1A Is Nothing Then
                         If cPfadSchluessel = "PRG" Then
@@ -806,13 +804,13 @@ Module Program
                 If bDA_ist_schon_freigegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
-                        cAcVers = "FAKTURA51_PRG"
+                        cSpeicherort = "FAKTURA51_PRG"
                     Else
                         'Zusatzname anhängen falls mehrere PRG-Versionen ausgeführt werden. Hauptname FAKTURA51_ muss erhalten bleiben!
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\FAKTURA51_" & cPfadSchluessel, True)
-                        cAcVers = "FAKTURA51_" & cPfadSchluessel
+                        cSpeicherort = "FAKTURA51_" & cPfadSchluessel
                     End If
-                    Registry.CurrentUser.DeleteSubKey(cAccessRoot & "\" & cAcVers, False)
+                    Registry.CurrentUser.DeleteSubKey(cAccessRoot & "\" & cSpeicherort, False)
 
                     If rKey1A Is Nothing Then
                         If cPfadSchluessel = "PRG" Then
@@ -1087,7 +1085,6 @@ MAKRO_ERROR:
         cQuelle = Replace(cArr(2), "#", " ")
         cZiel = Replace(cArr(3), "#", " ")
 
-        Dim cPFad As String = Application.StartupPath
         Dim cINIFILE As String = cZiel & "\faktura.ini"
 
         On Error GoTo lokError
@@ -1293,10 +1290,7 @@ lokError:
             cMailprogramm = CStr(rKey1Mailto.GetValue("ProgID"))
             rKey1Mailto.Close()
 
-            Dim Abschnitt2 As String = "Standardprogramme"
-            Dim Eintrag2 As String = "Mailprogramm"
-            Dim Wert2 As String = cMailprogramm
-            NativeMethods.WritePrivateProfileString(Abschnitt2, Eintrag2, Wert2, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "Mailprogramm", cMailprogramm, cINIFILE)
             rVersion.Close()
         Else
             rVersion = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\Shell\Associations\UrlAssociations\mapi\UserChoice", False)
@@ -1306,16 +1300,10 @@ lokError:
                 cMailprogramm = CStr(rKey1MAPI.GetValue("ProgID"))
                 rKey1MAPI.Close()
 
-                Dim Abschnitt1 As String = "Standardprogramme"
-                Dim Eintrag1 As String = "Mailprogramm"
-                Dim Wert1 As String = cMailprogramm
-                NativeMethods.WritePrivateProfileString(Abschnitt1, Eintrag1, Wert1, cINIFILE)
+                NativeMethods.WritePrivateProfileString("Standardprogramme", "Mailprogramm", cMailprogramm, cINIFILE)
                 rVersion.Close()
             Else
-                Dim Abschnitt3 As String = "Standardprogramme"
-                Dim Eintrag3 As String = "Mailprogramm"
-                Dim Wert3 As String = ""
-                NativeMethods.WritePrivateProfileString(Abschnitt3, Eintrag3, Wert3, cINIFILE)
+                NativeMethods.WritePrivateProfileString("Standardprogramme", "Mailprogramm", "", cINIFILE)
 
             End If
         End If
@@ -1343,17 +1331,11 @@ LError:
             cStandardprogramm = CStr(rKey1accdr.GetValue(""))
             rKey1accdr.Close()
 
-            Dim Abschnitt1 As String = "Standardprogramme"
-            Dim Eintrag1 As String = "AktivesAccess"
-            Dim Wert1 As String = cStandardprogramm
-            NativeMethods.WritePrivateProfileString(Abschnitt1, Eintrag1, Wert1, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "AktivesAccess", cStandardprogramm, cINIFILE)
             rVersion.Close()
         Else
             cStandardprogramm = "Kein Standardprogramm für .accdr gefunden"
-            Dim Abschnitt3 As String = "Standardprogramme"
-            Dim Eintrag3 As String = "AktivesAccess"
-            Dim Wert3 As String = ""
-            NativeMethods.WritePrivateProfileString(Abschnitt3, Eintrag3, Wert3, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "AktivesAccess", "", cINIFILE)
 
         End If
         AktivesAccess = cStandardprogramm
@@ -1365,17 +1347,11 @@ LError:
             cStandardprogramm = CStr(rKey1accdr.GetValue(""))
             rKey1accdr.Close()
 
-            Dim Abschnitt1 As String = "Standardprogramme"
-            Dim Eintrag1 As String = "PDF"
-            Dim Wert1 As String = cStandardprogramm
-            NativeMethods.WritePrivateProfileString(Abschnitt1, Eintrag1, Wert1, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", cStandardprogramm, cINIFILE)
             rVersion.Close()
         Else
             cStandardprogramm = "Kein Standardprogramm für .pdf gefunden"
-            Dim Abschnitt3 As String = "Standardprogramme"
-            Dim Eintrag3 As String = "PDF"
-            Dim Wert3 As String = ""
-            NativeMethods.WritePrivateProfileString(Abschnitt3, Eintrag3, Wert3, cINIFILE)
+            NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", "", cINIFILE)
 
         End If
 
@@ -1389,7 +1365,7 @@ LError:
 
     Sub Jahr_check()
 
-        Dim cQuelleUpdate, cZiel, cQuelle, cDatei, cFahrschein As String
+        Dim cQuelleUpdate, cZiel, cQuelle, cDatei, cVersion As String
         Dim sTemp As String = Space(256)
         Dim cArr As Array, iAntz As Integer
         Dim WebClientOK As WebClient
@@ -1399,10 +1375,10 @@ LError:
         cINIFILE = Application.StartupPath & "\faktura.ini"
 
         NativeMethods.GetPrivateProfileString("Admin", "Version", "", sTemp, 256, cINIFILE)
-        cFahrschein = Left(sTemp, NativeMethods.lstrlen(sTemp))
+        cVersion = Left(sTemp, NativeMethods.lstrlen(sTemp))
 
         iAntz = cArr.Length
-        If cFahrschein = "CH" Then
+        If cVersion = "CH" Then
             If iAntz >= 6 Then
                 cQuelleUpdate = "http://www.vendor.example/CH/sn/" & cArr(5) & "/"
             Else
@@ -1442,7 +1418,7 @@ LError:
     Private Sub Web_info()
         'Das Hilfemodul prüft, ob an FAKTURA etwas geändert wird.
 
-        Dim cQuelleUpdate, cZiel, cQuelle, cFahrschein As String
+        Dim cQuelleUpdate, cZiel, cQuelle, cVersion As String
         Dim sTemp As String = Space(256)
         Dim cArr As Array, iAntz As Integer
         Dim WebClientOK As WebClient
@@ -1453,10 +1429,10 @@ LError:
         cINIFILE = Application.StartupPath & "\faktura.ini"
 
         NativeMethods.GetPrivateProfileString("Admin", "Version", "", sTemp, 256, cINIFILE)
-        cFahrschein = Left(sTemp, NativeMethods.lstrlen(sTemp))
+        cVersion = Left(sTemp, NativeMethods.lstrlen(sTemp))
 
         iAntz = cArr.Length
-        If cFahrschein = "CH" Then
+        If cVersion = "CH" Then
             If iAntz >= 6 Then
                 cQuelleUpdate = "http://www.vendor.example/CH/sn/" & cArr(5) & "/"
             Else
@@ -1728,10 +1704,9 @@ LError:
         resp.Close()
 
 
-        Dim cQuelleUpdate, cZiel, cFahrschein As String
+        Dim cQuelleUpdate, cZiel, cVersion As String
         Dim cDateiInfo, cDateiAccdr, cDateiHilfe, cDateiVersion32, cDateiVersion64, cDateiSevzip As String
         Dim cArr As Array, iAntz As Integer
-        Dim WebClientOK As WebClient
 
         Dim cSender As String = "Start"
         Dim sTemp As String = Space(256)
@@ -1741,10 +1716,10 @@ LError:
         cINIFILE = Application.StartupPath & "\faktura.ini"
 
         NativeMethods.GetPrivateProfileString("Admin", "Version", "", sTemp, 256, cINIFILE)
-        cFahrschein = Left(sTemp, NativeMethods.lstrlen(sTemp))
+        cVersion = Left(sTemp, NativeMethods.lstrlen(sTemp))
 
         iAntz = cArr.Length
-        If cFahrschein = "CH" Then
+        If cVersion = "CH" Then
             If iAntz >= 6 Then
                 cQuelleUpdate = "https://www.vendor.example/CH/sn/" & cArr(5) & "/"
             Else
@@ -1775,8 +1750,6 @@ LError:
         If Dir(cZiel, FileAttribute.Normal) = "" Then
             Directory.CreateDirectory(cZiel)
         End If
-
-        WebClientOK = New WebClient
 
         Try
             cSender = cDateiInfo
