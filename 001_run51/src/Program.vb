@@ -500,7 +500,7 @@ Module Program
 
         Dim arrSubKeys As Array
         Dim entry As Long
-        Dim bDA_ist_schon_freigegeben As Boolean
+        Dim bDA_ist_schon_freigegegeben As Boolean
         Dim cArr As Array
 
         Dim sSender As String
@@ -524,7 +524,7 @@ Module Program
         End If
         cPfadDisplay = Replace(cPfadDisplay, "\\", "\")
 
-        bDA_ist_schon_freigegeben = False
+        bDA_ist_schon_freigegegeben = False
         sSender = cPfadDisplay
 
         cACVersionOK = CheckAccess(Environment.Is64BitOperatingSystem)
@@ -587,7 +587,7 @@ Module Program
                 For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
-                        bDA_ist_schon_freigegeben = True
+                        bDA_ist_schon_freigegegeben = True
                         rKey1A.Close()
                         Exit For
                     End If
@@ -600,7 +600,7 @@ Module Program
                     rKey1A.SetValue("AllowNetworkLocations", 1)
                 End If
 
-                If bDA_ist_schon_freigegeben = False Then
+                If bDA_ist_schon_freigegegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                         cSpeicherort = "FAKTURA51_PRG"
@@ -686,7 +686,7 @@ Module Program
                 For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
-                        bDA_ist_schon_freigegeben = True
+                        bDA_ist_schon_freigegegeben = True
                         rKey1A.Close()
                         Exit For
                     End If
@@ -699,7 +699,7 @@ Module Program
                     rKey1A.SetValue("AllowNetworkLocations", 1)
                 End If
 
-                If bDA_ist_schon_freigegeben = False Then
+                If bDA_ist_schon_freigegegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                         cSpeicherort = "FAKTURA51_PRG"
@@ -788,7 +788,7 @@ Module Program
                 For entry = LBound(arrSubKeys) To UBound(arrSubKeys)				'Alle Subkeys durchlaufen
                     rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\" & arrSubKeys(entry), False)
                     If rKey1A.GetValue("Path") = cPfadDisplay Then
-                        bDA_ist_schon_freigegeben = True
+                        bDA_ist_schon_freigegegeben = True
                         rKey1A.Close()
                         Exit For
                     End If
@@ -801,7 +801,7 @@ Module Program
                     rKey1A.SetValue("AllowNetworkLocations", 1)
                 End If
 
-                If bDA_ist_schon_freigegeben = False Then
+                If bDA_ist_schon_freigegegeben = False Then
                     If cPfadSchluessel = "PRG" Then
                         rKey1A = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                         cSpeicherort = "FAKTURA51_PRG"

@@ -276,7 +276,7 @@ Public Module Program
         Dim subkeynames, cArr As Array
         Dim i As Long
         Dim cDirectory, cPRGorLDB As String
-        Dim bDA_ist_schon_freigegeben As Boolean
+        Dim bDA_ist_schon_freigegegeben As Boolean
         Dim kontext As String = "Start"
 
         cPRGorLDB = "PRG"
@@ -291,7 +291,7 @@ Public Module Program
             cDirectory = Replace(cArr(2), "#", " ") & "\"
         End If
         cDirectory = Replace(cDirectory, "\\", "\")
-        bDA_ist_schon_freigegeben = False
+        bDA_ist_schon_freigegegeben = False
         kontext = cDirectory
         Dim Is64BitWin As Boolean
         Dim cACVersionOK As String
@@ -350,7 +350,7 @@ Public Module Program
                 For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
-                        bDA_ist_schon_freigegeben = True
+                        bDA_ist_schon_freigegegeben = True
                         allsubkey.Close()
                         Exit For
                     End If
@@ -360,7 +360,7 @@ Public Module Program
                 If CStr(allsubkey.GetValue("AllowNetworkLocations")) <> 1 Then
                     allsubkey.SetValue("AllowNetworkLocations", 1)
                 End If
-                If bDA_ist_schon_freigegeben = False Then
+                If bDA_ist_schon_freigegegeben = False Then
                     If cPRGorLDB = "PRG" Then
                         allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\16.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                     Else
@@ -431,7 +431,7 @@ Public Module Program
                 For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
-                        bDA_ist_schon_freigegeben = True
+                        bDA_ist_schon_freigegegeben = True
                         allsubkey.Close()
                         Exit For
                     End If
@@ -441,7 +441,7 @@ Public Module Program
                 If CStr(allsubkey.GetValue("AllowNetworkLocations")) <> 1 Then
                     allsubkey.SetValue("AllowNetworkLocations", 1)
                 End If
-                If bDA_ist_schon_freigegeben = False Then
+                If bDA_ist_schon_freigegegeben = False Then
                     If cPRGorLDB = "PRG" Then
                         allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\15.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                     Else
@@ -512,7 +512,7 @@ Public Module Program
                 For i = LBound(subkeynames) To UBound(subkeynames)
                     allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\" & subkeynames(i), False)
                     If CStr(allsubkey.GetValue("Path")) = cDirectory Then
-                        bDA_ist_schon_freigegeben = True
+                        bDA_ist_schon_freigegegeben = True
                         allsubkey.Close()
                         Exit For
                     End If
@@ -522,7 +522,7 @@ Public Module Program
                 If CStr(allsubkey.GetValue("AllowNetworkLocations")) <> 1 Then
                     allsubkey.SetValue("AllowNetworkLocations", 1)
                 End If
-                If bDA_ist_schon_freigegeben = False Then
+                If bDA_ist_schon_freigegegeben = False Then
                     If cPRGorLDB = "PRG" Then
                         allsubkey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Office\14.0\Access\Security\Trusted Locations\FAKTURA51_PRG", True)
                     Else
