@@ -19,11 +19,6 @@ Public Class Form1
         Call sevZIP_SetLanguage(1)
         Call sevZIP_SetTempPath(sTemp)
 
-        ' Despite the names, sTarget holds the archive and sArchivFile the destination folder.
-        ' This is the order sevZIP_UnzipEx gets in Ruecksicherung too: archive first, folder
-        ' second.
-        Dim sTarget As String = sArchiv ' Quellverzeichnis
-        Dim sArchivFile As String = szielverzeichnis
         Dim sArchivPassword As String = ""
         Dim OvWrite As Long
         Dim iEncode As Long
@@ -52,21 +47,21 @@ Public Class Form1
         End If
 
         Show()
-        Aktion.Text = swork & " wird aus " & sTarget & " entpackt."
+        Aktion.Text = swork & " wird aus " & sArchiv & " entpackt."
 
         Timer1.Interval = 500
         Timer1.Enabled = True
         ProgressBar1.Value = 0
-        lRet9 = sevZIP_UnzipEx(sTarget, sArchivFile, swork, OvWrite, sArchivPassword, iEncode, 0)
+        lRet9 = sevZIP_UnzipEx(sArchiv, szielverzeichnis, swork, OvWrite, sArchivPassword, iEncode, 0)
         ' Failures for the masks SN*.accdb and bestell.txt are not reported. Backupzip adds these
         ' files without checking the result, so an archive may lack them.
         If swork <> "SN*.accdb" Then
             If swork <> "bestell.txt" Then
                 If lRet9 <= 0 Then
                     srepair = Str(lRet9)
-                    LOG_schreiben("Restorezip Fehler: " & srepair & sTarget & vbCrLf & sArchivFile & vbCrLf & " - " & OvWrite)
+                    LOG_schreiben("Restorezip Fehler: " & srepair & sArchiv & vbCrLf & szielverzeichnis & vbCrLf & " - " & OvWrite)
                     MsgBox("Beim Entpacken der Datei " & swork & " aus " & vbCrLf &
-                           sTarget & " ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical, "FAKTURA Hilfsprogramm")
+                           sArchiv & " ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical, "FAKTURA Hilfsprogramm")
                 End If
             End If
         End If
