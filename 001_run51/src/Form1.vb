@@ -86,13 +86,13 @@ Public Class Form1
         Dim sIniDatei, sfilebatch, sRepair, sRootDir, swork As String
         Dim lRet7 As Long
         Dim iContentLength As Integer
-        Dim mandant, sBase, sPrüfversion As String
+        Dim mandant, sBase, sArchivPassword As String
 
         ' sBase is reused for every INI read. Each call rewrites it and the length is measured
         ' again each time, so characters left over from a longer earlier value are not picked up.
         sBase = Space(256)
         mandant = ""
-        sPrüfversion = ""
+        sArchivPassword = ""
         ' Fehlername für Pfadname setzen
         On Error GoTo Fehler
 
@@ -185,10 +185,10 @@ Public Class Form1
         ' it is.
         If args.Length > 4 Then
             If Not args(4) = "dummy" Then
-                sPrüfversion = args(4)
+                sArchivPassword = args(4)
             End If
         Else
-            sPrüfversion = ""
+            sArchivPassword = ""
         End If
         ' 2 has the meaning given in MitnehmenSpeichern: drive letter and path are stored with
         ' each entry.
@@ -209,14 +209,14 @@ Public Class Form1
         ' opened, it is deleted and built again, and the later adds then go into the new file.
         ' Keep Allgemein.accdb first so that any rebuild happens before the other databases are
         ' written.
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile1, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile1, sArchivPassword, iContentLength, 0)
         If lRet7 <= 0 Then
             sRepair = Str(lRet7)
             MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & sRepair, MsgBoxStyle.Critical)
             If My.Computer.FileSystem.FileExists(sArchivFile) Then
                 My.Computer.FileSystem.DeleteFile(sArchivFile)
             End If
-            lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile1, sPrüfversion, iContentLength, 0)
+            lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile1, sArchivPassword, iContentLength, 0)
             If lRet7 <= 0 Then
                 sRepair = Str(lRet7)
                 MsgBox("Das Zip-File konnte nicht erstellt werden. Die Datensicherung ist unvollständig!" & sRepair, MsgBoxStyle.Critical)
@@ -224,39 +224,39 @@ Public Class Form1
         End If
 
         Call sevZIP_SetRootDir(SourceDir2)
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile2, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile2, sArchivPassword, iContentLength, 0)
         If lRet7 <= 0 Then
             sRepair = Str(lRet7)
             MsgBox("Beim Sichern von " & sArchivFile2 & "  ist ein Fehler aufgetreten! " & sRepair, MsgBoxStyle.Critical)
         End If
         Call sevZIP_SetRootDir(SourceDir3)
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile3, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile3, sArchivPassword, iContentLength, 0)
         If lRet7 <= 0 Then
             sRepair = Str(lRet7)
             MsgBox("Beim Sichern von " & sArchivFile3 & "  ist ein Fehler aufgetreten! " & sRepair, MsgBoxStyle.Critical)
         End If
         Call sevZIP_SetRootDir(SourceDir4)
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile4, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile4, sArchivPassword, iContentLength, 0)
         If lRet7 <= 0 Then
             sRepair = Str(lRet7)
             MsgBox("Beim Sichern von " & sArchivFile4 & "  ist ein Fehler aufgetreten! " & sRepair, MsgBoxStyle.Critical)
         End If
         Call sevZIP_SetRootDir(SourceDir5)
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile5, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile5, sArchivPassword, iContentLength, 0)
         If lRet7 <= 0 Then
             sRepair = Str(lRet7)
             MsgBox("Beim Sichern von " & sArchivFile5 & "  ist ein Fehler aufgetreten! " & sRepair, MsgBoxStyle.Critical)
         End If
         Call sevZIP_SetRootDir(sRootDir)
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sExeFile, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sExeFile, sArchivPassword, iContentLength, 0)
         ProgressBar1.Value = 100
         If lRet7 <= 0 Then
             sRepair = Str(lRet7)
             MsgBox("Beim Sichern von " & sExeFile & "  ist ein Fehler aufgetreten! " & sRepair, MsgBoxStyle.Critical)
         End If
         ' sfilebatch
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile6, sPrüfversion, iContentLength, 0)
-        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sfilebatch, sPrüfversion, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sArchivFile6, sArchivPassword, iContentLength, 0)
+        lRet7 = sevZIP_ZipAddFileEx(sArchivFile, sfilebatch, sArchivPassword, iContentLength, 0)
 
         ' als nächstes die Ablagedateien aufnehmen - wenn vorhanden
         ' zuerst die Ablagedateien Auftrag 
@@ -278,14 +278,14 @@ Public Class Form1
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
 
-                lRet7 = sevZIP_ZipFolderEx(s51, swork, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet7 = sevZIP_ZipFolderEx(s51, swork, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet7 <= 0 Then
                     sRepair = Str(lRet7)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & sRepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s51) Then
                         My.Computer.FileSystem.DeleteFile(s51)
                     End If
-                    lRet7 = sevZIP_ZipFolderEx(s51, swork, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet7 = sevZIP_ZipFolderEx(s51, swork, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet7 <= 0 Then
                         sRepair = Str(lRet7)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Datensicherung ist unvollständig!" & sRepair, MsgBoxStyle.Critical)
@@ -305,14 +305,14 @@ Public Class Form1
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
 
-                lRet7 = sevZIP_ZipFolderEx(s52, swork, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet7 = sevZIP_ZipFolderEx(s52, swork, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet7 <= 0 Then
                     sRepair = Str(lRet7)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & sRepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s52) Then
                         My.Computer.FileSystem.DeleteFile(s52)
                     End If
-                    lRet7 = sevZIP_ZipFolderEx(s52, swork, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet7 = sevZIP_ZipFolderEx(s52, swork, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet7 <= 0 Then
                         sRepair = Str(lRet7)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Datensicherung ist unvollständig!" & sRepair, MsgBoxStyle.Critical)
@@ -332,14 +332,14 @@ Public Class Form1
                 Timer1.Interval = 500
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
-                lRet7 = sevZIP_ZipFolderEx(s53, SourceDir6, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet7 = sevZIP_ZipFolderEx(s53, SourceDir6, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet7 <= 0 Then
                     sRepair = Str(lRet7)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & sRepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s53) Then
                         My.Computer.FileSystem.DeleteFile(s53)
                     End If
-                    lRet7 = sevZIP_ZipFolderEx(s53, SourceDir6, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet7 = sevZIP_ZipFolderEx(s53, SourceDir6, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet7 <= 0 Then
                         sRepair = Str(lRet7)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Datensicherung ist unvollständig!" & sRepair, MsgBoxStyle.Critical)
@@ -361,14 +361,14 @@ Public Class Form1
                 Timer1.Interval = 500
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
-                lRet7 = sevZIP_ZipFolderEx(s54, SourceDir7, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet7 = sevZIP_ZipFolderEx(s54, SourceDir7, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet7 <= 0 Then
                     sRepair = Str(lRet7)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & sRepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s54) Then
                         My.Computer.FileSystem.DeleteFile(s54)
                     End If
-                    lRet7 = sevZIP_ZipFolderEx(s54, SourceDir7, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet7 = sevZIP_ZipFolderEx(s54, SourceDir7, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet7 <= 0 Then
                         sRepair = Str(lRet7)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Datensicherung ist unvollständig!" & sRepair, MsgBoxStyle.Critical)
@@ -390,7 +390,7 @@ Fehler:    ' Fehlerbehandlung
     Public Sub MitnehmenSpeichern()
         Dim sarchivfile1, sarchivfile2, sarchivfile3, sarchivfile4, sarchivfile5, stempfile, smainfile As String
         Dim SourceDir, SourceDir2, SourceDir3, SourceDir4, SourceDir5 As String
-        Dim sFilebatch, sArchivFile, sPrüfversion, wmain As String
+        Dim sFilebatch, sArchivFile, sArchivPassword, wmain As String
         Dim iContentLength As Integer
         Dim lRet As Integer
         Dim srepair As String
@@ -449,7 +449,7 @@ Fehler:    ' Fehlerbehandlung
         lRet = 1
         Call sevZIP_SetLanguage(1)
         Call sevZIP_SetCompressionRate(9)
-        sPrüfversion = args(4)
+        sArchivPassword = args(4)
 
         wmain = args(5)
         iContentLength = 2
@@ -464,7 +464,7 @@ Fehler:    ' Fehlerbehandlung
 
         Call sevZIP_SetRootDir(SourceDir)
 
-        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile1, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile1, sArchivPassword, iContentLength, 0)
 
         ' A failed first add is only logged and reported here, with no rebuild as in Backupzip.
         ' The remaining databases are still added.
@@ -475,28 +475,28 @@ Fehler:    ' Fehlerbehandlung
         End If
 
         Call sevZIP_SetRootDir(SourceDir2)
-        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile2, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile2, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile2 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
         End If
         Call sevZIP_SetRootDir(SourceDir3)
 
-        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile3, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile3, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile3 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
         End If
 
         Call sevZIP_SetRootDir(SourceDir4)
-        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile4, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile4, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile4 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
         End If
 
         Call sevZIP_SetRootDir(SourceDir5)
-        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile5, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(sArchivFile, sarchivfile5, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile5 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
@@ -546,7 +546,7 @@ Fehler:    ' Fehlerbehandlung
             Dim I2 As Integer
             Dim sarchivfile1, sarchivfile2, sarchivfile3, sarchivfile4, sarchivfile5, srepair As String
             Dim SourceDir, SourceDir2, SourceDir3, SourceDir4, SourceDir5 As String
-            Dim sArchivFile, sPrüfversion As String
+            Dim sArchivFile, sArchivPassword As String
             Dim iContentLength As Integer
             Dim lRet As Integer
             Dim args As Array
@@ -600,8 +600,8 @@ Fehler:    ' Fehlerbehandlung
             Call sevZIP_SetLanguage(1)
 
             If args.Length > 4 Then
-                sPrüfversion = args(4)
-            Else : sPrüfversion = ""
+                sArchivPassword = args(4)
+            Else : sArchivPassword = ""
             End If
 
             iContentLength = 2
@@ -615,29 +615,29 @@ Fehler:    ' Fehlerbehandlung
             ' I2 = 0 sits in the position Restorezip fills with the overwrite flag from args(5).
             I2 = 0
             ' Each failure is reported, but the remaining databases are still extracted.
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir, sarchivfile1, I2, sPrüfversion, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir, sarchivfile1, I2, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 LOG_schreiben("Rücksicherung: " & sArchivFile & vbCrLf & sarchivfile1 & vbCrLf & sdatei & " - " & args(5))
                 MsgBox("Beim Entpacken von " & sarchivfile1 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir2, sarchivfile2, I2, sPrüfversion, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir2, sarchivfile2, I2, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile2 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir3, sarchivfile3, I2, sPrüfversion, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir3, sarchivfile3, I2, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile3 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir4, sarchivfile4, I2, sPrüfversion, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir4, sarchivfile4, I2, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile4 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
 
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir5, sarchivfile5, I2, sPrüfversion, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir5, sarchivfile5, I2, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile5 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
@@ -655,7 +655,7 @@ Fehler:    ' Fehlerbehandlung
     Public Sub Mitnehmen2Speichern()
         Dim sarchivfile1, sarchivfile2, sarchivfile3, sarchivfile4, sarchivfile5, stempfile, spfad As String
         Dim SourceDir, SourceDir2, SourceDir3, SourceDir4, SourceDir5 As String
-        Dim sFilebatch, sPrüfversion, wmain As String
+        Dim sFilebatch, sArchivPassword, wmain As String
         Dim iContentLength As Integer
         Dim lRet As Integer
         Dim srepair As String
@@ -709,10 +709,10 @@ Fehler:    ' Fehlerbehandlung
         lRet = 1
         Call sevZIP_SetLanguage(1)
         Call sevZIP_SetCompressionRate(9)
-        sPrüfversion = ""
+        sArchivPassword = ""
         If UBound(args, 1) >= 4 Then
             If Not args(4) = "#" Then
-                sPrüfversion = args(4)
+                sArchivPassword = args(4)
             End If
         End If
 
@@ -733,7 +733,7 @@ Fehler:    ' Fehlerbehandlung
 
         Call sevZIP_SetRootDir(SourceDir)
 
-        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile1, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile1, sArchivPassword, iContentLength, 0)
 
         If lRet <= 0 Then
             srepair = Str(lRet)
@@ -742,28 +742,28 @@ Fehler:    ' Fehlerbehandlung
         End If
 
         Call sevZIP_SetRootDir(SourceDir2)
-        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile2, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile2, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile2 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
         End If
         Call sevZIP_SetRootDir(SourceDir3)
 
-        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile3, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile3, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile3 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
         End If
 
         Call sevZIP_SetRootDir(SourceDir4)
-        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile4, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile4, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile4 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
         End If
 
         Call sevZIP_SetRootDir(SourceDir5)
-        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile5, sPrüfversion, iContentLength, 0)
+        lRet = sevZIP_ZipAddFileEx(spfad, sarchivfile5, sArchivPassword, iContentLength, 0)
         If lRet <= 0 Then
             srepair = Str(lRet)
             MsgBox("Beim Sichern von " & sarchivfile5 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
@@ -782,14 +782,14 @@ Fehler:    ' Fehlerbehandlung
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
 
-                lRet = sevZIP_ZipFolderEx(s51, sablagedir, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet = sevZIP_ZipFolderEx(s51, sablagedir, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet <= 0 Then
                     srepair = Str(lRet)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & srepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s51) Then
                         My.Computer.FileSystem.DeleteFile(s51)
                     End If
-                    lRet = sevZIP_ZipFolderEx(s51, sablagedir, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet = sevZIP_ZipFolderEx(s51, sablagedir, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet <= 0 Then
                         srepair = Str(lRet)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Mitnahmendaten ist unvollständig!" & srepair, MsgBoxStyle.Critical)
@@ -809,14 +809,14 @@ Fehler:    ' Fehlerbehandlung
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
 
-                lRet = sevZIP_ZipFolderEx(s52, sablagedir, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet = sevZIP_ZipFolderEx(s52, sablagedir, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet <= 0 Then
                     srepair = Str(lRet)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & srepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s52) Then
                         My.Computer.FileSystem.DeleteFile(s52)
                     End If
-                    lRet = sevZIP_ZipFolderEx(s52, sablagedir, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet = sevZIP_ZipFolderEx(s52, sablagedir, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet <= 0 Then
                         srepair = Str(lRet)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Mitnahmendaten ist unvollständig!" & srepair, MsgBoxStyle.Critical)
@@ -836,14 +836,14 @@ Fehler:    ' Fehlerbehandlung
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
 
-                lRet = sevZIP_ZipFolderEx(s53, sablagedir2, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet = sevZIP_ZipFolderEx(s53, sablagedir2, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet <= 0 Then
                     srepair = Str(lRet)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & srepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s53) Then
                         My.Computer.FileSystem.DeleteFile(s53)
                     End If
-                    lRet = sevZIP_ZipFolderEx(s53, sablagedir2, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet = sevZIP_ZipFolderEx(s53, sablagedir2, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet <= 0 Then
                         srepair = Str(lRet)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Mitnahmendaten ist unvollständig!" & srepair, MsgBoxStyle.Critical)
@@ -864,14 +864,14 @@ Fehler:    ' Fehlerbehandlung
                 Timer1.Enabled = True
                 ProgressBar1.Value = 0
 
-                lRet = sevZIP_ZipFolderEx(s54, sablagedir3, "*.*", 1, sPrüfversion, iContentLength, 0)
+                lRet = sevZIP_ZipFolderEx(s54, sablagedir3, "*.*", 1, sArchivPassword, iContentLength, 0)
                 If lRet <= 0 Then
                     srepair = Str(lRet)
                     MsgBox("Beim Öffnen des Zip-Files ist ein Fehler aufgetreten! Das ZIP-File wird neu erstellt." & srepair, MsgBoxStyle.Critical)
                     If My.Computer.FileSystem.FileExists(s54) Then
                         My.Computer.FileSystem.DeleteFile(s54)
                     End If
-                    lRet = sevZIP_ZipFolderEx(s54, sablagedir3, "*.*", 1, sPrüfversion, iContentLength, 0)
+                    lRet = sevZIP_ZipFolderEx(s54, sablagedir3, "*.*", 1, sArchivPassword, iContentLength, 0)
                     If lRet <= 0 Then
                         srepair = Str(lRet)
                         MsgBox("Das Zip-File konnte nicht erstellt werden. Die Mitnahmendaten ist unvollständig!" & srepair, MsgBoxStyle.Critical)
