@@ -543,7 +543,7 @@ Fehler:    ' Fehlerbehandlung
     Public Sub Ruecksicherung()
         Try
             Dim sdatei As String
-            Dim I2 As Integer
+            Dim OvWrite As Integer
             Dim sarchivfile1, sarchivfile2, sarchivfile3, sarchivfile4, sarchivfile5, srepair As String
             Dim SourceDir, SourceDir2, SourceDir3, SourceDir4, SourceDir5 As String
             Dim sArchivFile, sArchivPassword As String
@@ -612,32 +612,32 @@ Fehler:    ' Fehlerbehandlung
             Timer1.Enabled = True
             ProgressBar1.Value = 0
 
-            ' I2 = 0 sits in the position Restorezip fills with the overwrite flag from args(5).
-            I2 = 0
+            ' The overwrite flag is 0 here; Restorezip reads it from args(5).
+            OvWrite = 0
             ' Each failure is reported, but the remaining databases are still extracted.
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir, sarchivfile1, I2, sArchivPassword, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir, sarchivfile1, OvWrite, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 LOG_schreiben("Rücksicherung: " & sArchivFile & vbCrLf & sarchivfile1 & vbCrLf & sdatei & " - " & args(5))
                 MsgBox("Beim Entpacken von " & sarchivfile1 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir2, sarchivfile2, I2, sArchivPassword, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir2, sarchivfile2, OvWrite, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile2 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir3, sarchivfile3, I2, sArchivPassword, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir3, sarchivfile3, OvWrite, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile3 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir4, sarchivfile4, I2, sArchivPassword, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir4, sarchivfile4, OvWrite, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile4 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
             End If
 
-            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir5, sarchivfile5, I2, sArchivPassword, iContentLength, 0)
+            lRet = sevZIP_UnzipEx(sArchivFile, SourceDir5, sarchivfile5, OvWrite, sArchivPassword, iContentLength, 0)
             If lRet <= 0 Then
                 srepair = Str(lRet)
                 MsgBox("Beim Entpacken von " & sarchivfile5 & "  ist ein Fehler aufgetreten! " & srepair, MsgBoxStyle.Critical)
