@@ -1350,7 +1350,6 @@ LError:
             NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", cStandardprogramm, cINIFILE)
             rVersion.Close()
         Else
-            cStandardprogramm = "Kein Standardprogramm für .pdf gefunden"
             NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", "", cINIFILE)
 
         End If

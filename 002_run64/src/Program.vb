@@ -884,7 +884,6 @@ Err_Umlaute:
             NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", cWert, cINIFILE)
             kreg.Close()
         Else
-            cWert = "Kein Standardprogramm für .pdf gefunden"
             NativeMethods.WritePrivateProfileString("Standardprogramme", "PDF", "", cINIFILE)
         End If
 
